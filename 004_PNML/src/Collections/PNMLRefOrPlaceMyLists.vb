@@ -1,0 +1,82 @@
+Namespace PNML.Collections
+
+    Public Class PNMLRefOrPlaces : Inherits PNMLRefOrPlaceSequence
+
+        Public Sub New()
+            MyBase.New()
+        End Sub
+
+        ''' <summary>
+        ''' Elements already present, found by a linear Equals search, are skipped, so AddRange
+        ''' costs grow with the square of the size.
+        ''' </summary>
+        Public Overrides Sub Add(ByVal value As PNMLRefOrPlace)
+            If Not Contains(value) Then MyBase.Add(value)
+        End Sub
+
+    End Class
+
+
+    Public Class PNMLRefOrPlaceStack : Inherits PNMLRefOrPlaceSequence : Implements IPNMLRefOrPlaceStack
+
+        Public Sub New()
+            MyBase.New()
+        End Sub
+
+        Public Function Pop() As PNMLRefOrPlace Implements IPNMLRefOrPlaceStack.Pop
+            ' Returns Nothing when empty rather than throwing.
+            If Me.IsEmpty Then
+                Return Nothing
+            Else
+                Dim lastpos As Integer
+                ' The last entry is the top, and removing at the end does not shift the others.
+                lastpos = list.Count - 1
+                Pop = DirectCast(list(lastpos), PNMLRefOrPlace)
+                list.RemoveAt(lastpos)
+            End If
+        End Function
+
+    End Class
+
+
+    Public Class PNMLRefOrPlaceUpStack : Inherits PNMLRefOrPlaceSequence : Implements IPNMLRefOrPlaceUpStack
+
+        Public Sub New()
+            MyBase.New()
+            _current = 0
+        End Sub
+
+        Public Overrides Sub Add(ByVal value As PNMLRefOrPlace)
+            Dim i As Integer
+            ' Walks down from the end so each RemoveAt leaves the indexes still to visit
+            ' unchanged.
+            For i = list.Count - 1 To _current + 1 Step -1
+                Me.RemoveAt(i)
+            Next
+            _current += 1
+            MyBase.Add(value)
+        End Sub
+
+        Public Function Pop() As PNMLRefOrPlace Implements IPNMLRefOrPlaceUpStack.Pop
+            If Me.IsEmpty Then
+                Return Nothing
+            Else
+                _current -= 1
+                Pop = DirectCast(list(_current), PNMLRefOrPlace)
+            End If
+        End Function
+
+        Public Function Unpop() As PNMLRefOrPlace Implements IPNMLRefOrPlaceUpStack.Unpop
+            If Me.IsEmpty Then
+                Return Nothing
+            Else
+                _current += 1
+                Unpop = DirectCast(list(_current), PNMLRefOrPlace)
+            End If
+        End Function
+
+        Private _current As Integer
+
+    End Class
+
+End Namespace

@@ -1,0 +1,80 @@
+Namespace PNML.Collections
+
+    Public Class PNMLRoles : Inherits PNMLRoleSequence
+
+        Public Sub New()
+            MyBase.New()
+        End Sub
+
+        Public Overrides Sub Add(ByVal value As PNMLRole)
+            ' Elements already present, found by a linear Equals search, are skipped, so AddRange
+            ' costs grow with the square of the size.
+            If Not Contains(value) Then MyBase.Add(value)
+        End Sub
+
+    End Class
+
+
+    Public Class PNMLRoleStack : Inherits PNMLRoleSequence : Implements IPNMLRoleStack
+
+        Public Sub New()
+            MyBase.New()
+        End Sub
+
+        Public Function Pop() As PNMLRole Implements IPNMLRoleStack.Pop
+            ' Returns Nothing when empty rather than throwing.
+            If Me.IsEmpty Then
+                Return Nothing
+            Else
+                Dim lastpos As Integer
+                ' The last entry is the top, and removing at the end does not shift the others.
+                lastpos = list.Count - 1
+                Pop = DirectCast(list(lastpos), PNMLRole)
+                list.RemoveAt(lastpos)
+            End If
+        End Function
+
+    End Class
+
+
+    Public Class PNMLRoleUpStack : Inherits PNMLRoleSequence : Implements IPNMLRoleUpStack
+
+        Public Sub New()
+            MyBase.New()
+            _current = 0
+        End Sub
+
+        Public Overrides Sub Add(ByVal value As PNMLRole)
+            Dim i As Integer
+            ' Walks down from the end so each RemoveAt leaves the indexes still to visit
+            ' unchanged.
+            For i = list.Count - 1 To _current + 1 Step -1
+                Me.RemoveAt(i)
+            Next
+            _current += 1
+            MyBase.Add(value)
+        End Sub
+
+        Public Function Pop() As PNMLRole Implements IPNMLRoleUpStack.Pop
+            If Me.IsEmpty Then
+                Return Nothing
+            Else
+                _current -= 1
+                Pop = DirectCast(list(_current), PNMLRole)
+            End If
+        End Function
+
+        Public Function Unpop() As PNMLRole Implements IPNMLRoleUpStack.Unpop
+            If Me.IsEmpty Then
+                Return Nothing
+            Else
+                _current += 1
+                Unpop = DirectCast(list(_current), PNMLRole)
+            End If
+        End Function
+
+        Private _current As Integer
+
+    End Class
+
+End Namespace
