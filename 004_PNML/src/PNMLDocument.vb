@@ -10,7 +10,7 @@ Namespace PNML
 ''' The root of a net hierarchy. Besides its nets it owns the map from id to every registered
 ''' object, the roles and the game state. Its Document property returns itself.
 ''' </summary>
-Public Class PNMLDocument
+Partial Public Class PNMLDocument
     Inherits PNMLNet
     Implements IPNMLObjectEnumerable
 
@@ -373,6 +373,8 @@ Public Class PNMLDocument
             Next
         Next
 
+        canvas.SqlSchema = SqlSchema
+        canvas.Mcrl2Prelude = Mcrl2Prelude
         CloneKeepingIDs(canvas)
         ' Runs after CloneKeepingIDs, so the markings are cloned into a document that already
         ' holds the copied elements.

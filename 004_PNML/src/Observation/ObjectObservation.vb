@@ -90,21 +90,6 @@ Public Class PNMLObjectAdditionObservatoryPerType
     Return retval
   End Function
 End Class
-Public Class PNMLObjectDeletionObservatoryPerType
-  Inherits PNMLObjectAdditionObservatoryPerType
-
-  Public Sub New(ByVal doc As PNMLDocument, ByVal includeExistingObjects As Boolean)
-    MyBase.New(doc, includeExistingObjects)
-  End Sub
-  Protected Overrides Sub onAdding(ByVal obj As PNMLObject)
-    ' Additions are not reported. Only a later deletion is, through onDeleting.
-    AddHandler obj.Deleting, AddressOf onDeleting
-  End Sub
-  Protected Overrides Sub onDeleting(ByVal obj As IDeletable)
-    Me.update(CType(obj, PNMLObject))
-    RemoveHandler obj.Deleting, AddressOf onDeleting
-  End Sub
-End Class
 Public MustInherit Class PNMLObjectObservable
   Implements IPNMLObjectObservable
   Protected obss As New ArrayList
