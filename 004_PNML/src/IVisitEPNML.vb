@@ -24,6 +24,7 @@ Namespace PNML
         Sub visitInPage(ByVal page As PNMLInPage)
         Sub visitComment(ByVal comment As PNMLComment)
         Sub visitRole(ByVal role As PNMLRole)
+        Sub visitFiringSequence(ByVal fseq As PNML.Collections.PNMLFiringSequence)
 
     End Interface
 

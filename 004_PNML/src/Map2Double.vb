@@ -43,7 +43,7 @@ Public Class Map2Double
         _defaultValue = defaultValue
     End Sub
 
-    Public Property Item(ByVal orig As Object) As Double
+    Default Public Property Item(ByVal orig As Object) As Double Implements IMap2Double.Item
         Get
             If _hash.ContainsKey(orig) Then
                 Return CDbl(_hash(orig))

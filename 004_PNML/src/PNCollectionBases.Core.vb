@@ -43,9 +43,9 @@ Public MustInherit Class PNMLDontCastToThisTokenBag
     End Function
 
     Public MustOverride Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLTokenContent Implements IPNMLTokenBagRO.Any
-    Public MustOverride Function Clone() As IPNMLTokenBag Implements IPNMLTokenBagRO.Clone, IPNMLTokenBag.Clone
-    Public MustOverride ReadOnly Property Count() As Integer Implements IPNMLTokenBagRO.Count, IPNMLTokenBag.Count
-    Public MustOverride ReadOnly Property IsEmpty() As Boolean Implements IPNMLTokenBagRO.IsEmpty, IPNMLTokenBag.IsEmpty
+    Public MustOverride Function Clone() As IPNMLTokenBag Implements IPNMLTokenBagRO.Clone
+    Public MustOverride ReadOnly Property Count() As Integer Implements IPNMLTokenBagRO.Count
+    Public MustOverride ReadOnly Property IsEmpty() As Boolean Implements IPNMLTokenBagRO.IsEmpty
     Public MustOverride Function One() As PNMLTokenContent Implements IPNMLTokenBagRO.One
     Public MustOverride Function Cased(ByVal tokenCase As PNMLCase) As IPNMLTokenBagRO Implements IPNMLTokenBagRO.Cased
     Public MustOverride Function SomeTokenWithCase(ByVal tokenCase As PNMLCase) As PNMLTokenContent Implements IPNMLTokenBagRO.SomeTokenWithCase

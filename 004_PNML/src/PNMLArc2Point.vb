@@ -23,7 +23,7 @@ Public Class PNMLArc2Point
         End Get
     End Property
 
-    Public Property Item(ByVal orig As PNMLArc) As System.Drawing.Point
+    Default Public Property Item(ByVal orig As PNMLArc) As System.Drawing.Point Implements IPNMLArc2Point.Item
         Get
             If _hash.ContainsKey(orig) Then
                 Return CType(_hash(orig), System.Drawing.Point)

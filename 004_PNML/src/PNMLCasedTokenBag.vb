@@ -137,7 +137,7 @@ Namespace PNML
 
 
         ' utilities for cased tokens
-        Public Function RemoveAnyWithCase(ByVal tokenCase As PNMLCase, ByVal gen As IUniform01RandomGenerator) As PNMLTokenContent
+        Public Function RemoveAnyWithCase(ByVal tokenCase As PNMLCase, ByVal gen As IUniform01RandomGenerator) As PNMLTokenContent Implements IPNMLTokenBagWO.RemoveAnyWithCase
             Dim uniformBag As PNMLUniformlyCasedTokenBag
             uniformBag = item(tokenCase)
             If uniformBag Is Nothing Then Return Nothing

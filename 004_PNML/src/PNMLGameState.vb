@@ -45,11 +45,25 @@ Public NotInheritable Class PNMLGameState
     End Property
 
     Private Function backup() As Object Implements IRestorable.Backup
-        Dim bckp As New PNMLGameState(_doc)
+        Return BackupTo(_doc)
+    End Function
+
+    ''' <summary>
+    ''' A copy of this state with its markings cloned into doc.
+    ''' </summary>
+    Public Function BackupTo(ByVal doc As PNMLDocument) As PNMLGameState
+        Dim bckp As New PNMLGameState(doc)
         ' The copy shares only the document with this state.
         bckp.restore(Me)
         Return bckp
     End Function
+
+    ''' <summary>
+    ''' Takes over the markings of gs, cloned into this state's document.
+    ''' </summary>
+    Public Sub DeeplyBecome(ByVal gs As PNMLGameState)
+        restore(gs)
+    End Sub
 
     Private Sub restore(ByVal backupValue As Object) Implements IRestorable.Restore
         If Not (TypeOf (backupValue) Is PNMLGameState) Then Throw New Exception("Typing error in using IREstorable.Backup")

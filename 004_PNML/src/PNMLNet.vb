@@ -408,6 +408,20 @@ Namespace PNML
         End Sub
 
 
+        ''' <summary>
+        ''' Joins the arcs between the same transition and place into one, adding their token
+        ''' counts: PNML holds one arc for each token an arc moves.
+        ''' </summary>
+        Public Sub PruneArcs()
+            For Each a As PNMLTransPlaceArc In arc.Clone()
+                If Not a.Deleted Then
+                    For Each b As PNMLTransPlaceArc In a.placeNode.ConnectingArcs.Clone()
+                        If Not b.Deleted AndAlso a.CanCombineWith(b) Then a.CombineWith(b)
+                    Next
+                End If
+            Next
+        End Sub
+
         Public Overridable Sub Clear()
             ' Iterates over a copy, because each Delete raises Deleting, and remove then takes the
             ' node out of _nodes.

@@ -39,7 +39,7 @@ Namespace PNML
             Return New PNMLPreservableGameState(_editState)
         End Function
 
-        Public Sub Restore(ByVal backup As Object) Implements PNMLUtilities.IReverting.Restore
+        Public Sub Restore(ByVal backup As Object) Implements PNMLUtilities.IRestorable.Restore
             CType(backup, PNMLPreservableGameState).Restore(_editState)
         End Sub
 

@@ -27,6 +27,15 @@ Public Class PNMLRole
             _role = role
             _name = name
         End Sub
+        Public Function CloneTo(ByVal doc As PNMLDocument) As IPNMLActor Implements IPNMLActor.CloneTo
+            ' The actor of the same name in the role of the same name in doc.
+            Dim r As PNMLRole = doc.ExistingRoleNamed(_role.Name)
+            If r Is Nothing Then Return Nothing
+            For Each a As IPNMLActor In r.Actors
+                If a.Name = _name Then Return a
+            Next
+            Return Nothing
+        End Function
     End Class
     Private Class PNMLRoleActorEnumerator
         Implements IPNMLActorEnumerator

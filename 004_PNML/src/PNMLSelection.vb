@@ -15,7 +15,7 @@ Partial Public Class PNMLSelection
     End Sub
 
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IPNMLSelectionRO.ToString
         Dim s As String = "PNMLSelection {"
         For Each e As PNMLNetElement In Me
             s += e.Id + ","
@@ -240,6 +240,90 @@ Partial Public Class PNMLSelection
         Return Rectangle.Union(nb, ab)
     End Function
 
+    Private Function arcBoundingBox(ByVal margin As Size) As Rectangle
+        ' The box around the support points of the selected arcs; all-zero when they have none.
+        Dim first As Boolean = True
+        Dim bba As Rectangle = New Rectangle
+        For Each a As PNMLArc In ArcsWithVirtual
+            For Each pt As Point In a.SupportPoints
+                Dim bb As New Rectangle(pt, Size.Empty)
+                bb.Inflate(margin)
+                If first Then
+                    bba = bb
+                    first = False
+                Else
+                    bba = Rectangle.Union(bba, bb)
+                End If
+            Next
+        Next
+        Return bba
+    End Function
+
+    Public Shadows Function Clone() As IPNMLSelection Implements IPNMLSelectionRO.Clone
+        Return OnlyRW(Nothing)
+    End Function
+
+    Private Function CloneTo(ByVal net As PNMLNet) As IPNMLSelection Implements IPNMLSelectionRO.CloneTo
+        ' The elements of net that carry the ids of the selected ones.
+        Dim result As New PNMLSelection(net)
+        For Each e As PNMLNetElement In Me
+            result.Add(net.Document.NetElementByID(e.Id))
+        Next
+        Return result
+    End Function
+
+    Private Function OnlyRW(ByVal crit As Collections.PNMLNetElementPredicate) As IPNMLSelection Implements IPNMLSelectionRO.OnlyRW
+        ' The selected elements that meet crit; all of them when crit is Nothing.
+        Dim result As New PNMLSelection(Net)
+        For Each e As PNMLNetElement In Me
+            If crit Is Nothing OrElse crit(e) Then result.Add(e)
+        Next
+        Return result
+    End Function
+
+    Private Function Except(ByVal sel As IPNMLSelectionRO) As IPNMLSelection Implements IPNMLSelectionRO.Except
+        Return OnlyRW(Function(e As PNMLNetElement) Not sel.Contains(e))
+    End Function
+
+    ''' <summary>
+    ''' The nodes of the net, selected or not, whose centres lie more than d beyond the given side of
+    ''' the bounding box.
+    ''' </summary>
+    Private Function Above(ByVal d As Integer) As IPNMLSelection Implements IPNMLSelectionRO.Above
+        Dim top As Integer = boundingBox.Top - d
+        Return netNodesWhere(Function(n As PNMLNode) n.cY < top)
+    End Function
+
+    Private Function Below(ByVal d As Integer) As IPNMLSelection Implements IPNMLSelectionRO.Below
+        Dim bottom As Integer = boundingBox.Bottom + d
+        Return netNodesWhere(Function(n As PNMLNode) n.cY > bottom)
+    End Function
+
+    Private Function LeftOf(ByVal d As Integer) As IPNMLSelection Implements IPNMLSelectionRO.LeftOf
+        Dim left As Integer = boundingBox.Left - d
+        Return netNodesWhere(Function(n As PNMLNode) n.cX < left)
+    End Function
+
+    Private Function RightOf(ByVal d As Integer) As IPNMLSelection Implements IPNMLSelectionRO.RightOf
+        Dim right As Integer = boundingBox.Right + d
+        Return netNodesWhere(Function(n As PNMLNode) n.cX > right)
+    End Function
+
+    Private Function netNodesWhere(ByVal crit As Func(Of PNMLNode, Boolean)) As IPNMLSelection
+        Dim result As New PNMLSelection(Net)
+        For Each n As PNMLNode In Net.Nodes
+            If crit(n) Then result.Add(n)
+        Next
+        Return result
+    End Function
+
+    Private ReadOnly Property IsResizable() As Boolean Implements IPNMLSelectionRO.IsResizable
+        Get
+            ' Scale resizes the boxes of the selected nodes.
+            Return Not Nodes.IsEmpty
+        End Get
+    End Property
+
     Private ReadOnly Property Net() As PNMLNet Implements IPNMLSelectionRO.Net
         Get
             Return MyBase.Container
@@ -277,7 +361,12 @@ Partial Public Class PNMLSelection
                              New Size(Math.Abs(br.X - lt.X), Math.Abs(br.Y - lt.Y)))
     End Function
     ' WRITEONLY property
-    Private WriteOnly Property newCenter() As Point Implements IPNMLSelectionRO.Center
+    Public Property Center() As Point Implements IPNMLSelectionRO.Center
+        Get
+            ' The centre of the bounding box.
+            Dim bb As Rectangle = boundingBox
+            Return New Point(bb.X + bb.Width \ 2, bb.Y + bb.Height \ 2)
+        End Get
         Set(ByVal value As Point)
             Dim d As Point = Me.Center()
             ' Moves the selection by the difference from the current centre. Example: centre
@@ -298,6 +387,18 @@ Partial Public Class PNMLSelection
             Return False
         End Get
     End Property
+
+    Private Sub Scale(ByVal center As Point, ByVal factor As PointF) Implements IPNMLSelectionWO.Scale
+        ' Node boxes and arc support points are scaled about center.
+        For Each n As PNMLNode In Nodes
+            n.Bounds = scaled2d(n.Bounds, center, factor)
+        Next
+        For Each a As PNMLArc In ArcsWithVirtual
+            For i As Integer = 1 To a.SupportPoints.Count
+                a.SupportPoints(i) = scaled2d(a.SupportPoints(i), center, factor)
+            Next
+        Next
+    End Sub
 
     Private Sub offset(ByVal dxy As Point) Implements IPNMLSelectionWO.Offset
         ' A zero shift returns without touching any element.

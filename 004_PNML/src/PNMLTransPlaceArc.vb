@@ -280,6 +280,27 @@ Namespace PNML
             _nrTokensProduced = Value
         End Sub
 
+        ''' <summary>
+        ''' Another arc between the same transition and place, of a type this one can take on.
+        ''' </summary>
+        Public Function CanCombineWith(ByVal arc As PNMLTransPlaceArc) As Boolean
+            Return arc IsNot Me AndAlso arc.transNode Is transNode AndAlso arc.placeNode Is placeNode _
+                AndAlso CanCombineTypes(FullType, arc.FullType)
+        End Function
+
+        ''' <summary>
+        ''' Takes over the type and the token counts of arc, which is deleted.
+        ''' </summary>
+        Public Sub CombineWith(ByVal arc As PNMLTransPlaceArc)
+            Dim consumed As Integer = NrTokensConsumed + arc.NrTokensConsumed
+            Dim produced As Integer = NrTokensProduced + arc.NrTokensProduced
+            Dim combined As String = CombinedTypes(FullType, arc.FullType)
+            arc.Delete()
+            SetFullType(combined)
+            SetNrTokensConsumed(consumed)
+            SetNrTokensProduced(produced)
+        End Sub
+
         Public Overrides ReadOnly Property FullType() As String
             Get
                 Return _fullType

@@ -72,6 +72,11 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
         End Get
     End Property
 
+    ''' <summary>
+    ''' The data transformation the transition performs, as text.
+    ''' </summary>
+    Public Property Transformation() As String
+
     Public Property Form() As String
         Get
             Return _form
@@ -302,6 +307,25 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
         End Get
         Set(ByVal bValue As Boolean)
             _isXor = bValue
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' How the transition fires: AND consumes from all inputs and produces into all outputs, XOR
+    ''' from one input into one output. The same choice as IsXor.
+    ''' </summary>
+    Public Enum e_firingSemantics
+        andSem
+        xorSem
+    End Enum
+
+    Public Property firingSemantics() As e_firingSemantics
+        Get
+            If _isXor Then Return e_firingSemantics.xorSem
+            Return e_firingSemantics.andSem
+        End Get
+        Set(ByVal value As e_firingSemantics)
+            _isXor = (value = e_firingSemantics.xorSem)
         End Set
     End Property
 

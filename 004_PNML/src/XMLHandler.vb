@@ -453,7 +453,7 @@ Public Class XMLHandler
         If ref Is Nothing Then
             Return Nothing
         End If
-        Dim resultPlace As New PNMLReferencePlace(ref.arcType, placePosition, placeDimension, ref.ToConnectTo, parent, placeID)
+        Dim resultPlace As New PNMLReferencePlace(placePosition, placeDimension, ref, parent, placeID)
 
         resultPlace.name = name
         resultPlace.description = description
@@ -520,14 +520,12 @@ Public Class XMLHandler
 
         Dim transitionPosition As Point = parsePosition(transNode)
         Dim transitionDimension As Size = parseDimension(transNode, PNMLTransition.DefaultSize)
-        Dim resultTrans As New PNMLTransition(firingSemantics, transitionPosition, transitionDimension, parent, transitionId)
+        Dim resultTrans As New PNMLTransition(firingSemantics = PNMLTransition.e_firingSemantics.xorSem, transitionPosition, transitionDimension, parent, transitionId)
 
         resultTrans.name = pnmlAttributeValue(transNode, "name", False)
         resultTrans.description = pnmlAttributeValue(transNode, "description", False)
         resultTrans.Transformation = pnmlAttributeValue(transNode, "transformation", True)
 
-        resultTrans.IsEmitor = yasperSpecificBooleanAttributeValue(transNode, "emitor")
-        resultTrans.IsCollector = yasperSpecificBooleanAttributeValue(transNode, "collector")
         Try
             Dim costSet As XmlNode = yasperSpecificElement(transNode, "cost")
             If Not costSet Is Nothing Then
@@ -611,8 +609,7 @@ Public Class XMLHandler
         Dim pageID As String = getAttributeString(node, "id")
         Dim pagePosition As Point = parsePosition(node)
         Dim pageDimension As Size = parseDimension(node, New Size(PNMLTransition.DefaultSize.Width, PNMLTransition.DefaultSize.Height))
-        Dim resultPage As New PNMLPage(pagePosition, pageDimension, parent, pageID)
-        resultPage.net = New PNMLSubNet(resultPage)
+        Dim resultPage As New PNMLPage(pagePosition, pageDimension, parent, pageID, "")
 
         processNetContent(node, resultPage.net)
 
@@ -676,9 +673,10 @@ Public Class XMLHandler
                 End If
             End If
 
-            Dim designatedArcCanBeAdded As Boolean = p.CanBeConnectedTo()
             ' designatedArcTP is a dummy in case it is not needed
             Dim designatedArcTP As New PNMLTransPlaceArc(fullArcType, t, p, arcId)
+            ' The place refuses a type it cannot take, and the arc then keeps its default type.
+            Dim designatedArcCanBeAdded As Boolean = designatedArcTP.FullType = fullArcType
             Dim existingArcTP As PNMLTransPlaceArc = Nothing
 
             ' check for arc to combine with, if designatedArc can not be added
@@ -703,9 +701,9 @@ Public Class XMLHandler
             If inscriptionValue > 0 Then
                 Select Case designatedArcTP.fullType
                 Case "inflow"
-                    designatedArcTP.nrTokensConsumed = inscriptionValue
+                    designatedArcTP.SetNrTokensConsumed(inscriptionValue)
                 Case "outflow"
-                    designatedArcTP.nrTokensProduced = inscriptionValue
+                    designatedArcTP.SetNrTokensProduced(inscriptionValue)
                 End Select
             End If
 
@@ -715,14 +713,10 @@ Public Class XMLHandler
             If TypeOf (p) Is PNMLReferencePlace Then
                 Dim rp As PNMLReferencePlace = CType(designatedArcTP.placeNode, PNMLReferencePlace)
                 If Not existingArcTP Is Nothing Then
-                    existingArcTP.nrTokensConsumed += designatedArcTP.nrTokensConsumed
-                    existingArcTP.nrTokensProduced += designatedArcTP.nrTokensProduced
-
-                    designatedArcTP.Delete()
+                    existingArcTP.CombineWith(designatedArcTP)
                     designatedArcTP = existingArcTP
 
                 End If
-                rp.arcType = designatedArcTP.fullType
             End If
 
             Return designatedArcTP
@@ -742,7 +736,7 @@ Public Class XMLHandler
     End Sub
 
     Private Sub parseAndStoreTransitionConnectionWeight(ByVal transNode As XmlNode, ByVal trans As PNMLTransition)
-        If Not trans.CanHaveOutputWeights Then Return
+        If Not trans.IsXor Then Return
 
         Dim connectionWeightsNode As XmlNodeList = Nothing
         Dim connectionListElt As XmlNode
@@ -765,7 +759,7 @@ Public Class XMLHandler
                 Dim weight As Double = pnmlDoubleAttributeValue(connectionWeightNode, "weight")
 
                 If weight <> 0 AndAlso weight <> 1 AndAlso trans.Postset.Contains(ref) Then
-                    trans.OutputWeight(ref) = weight
+                    trans.SetOutputWeight(ref, weight)
                 End If
             Catch e As Exception
             End Try
@@ -857,10 +851,10 @@ Public Class XMLHandler
         End Sub
 
         Private Sub writeOptionalNetGraphics(ByVal net As PNMLNet)
-            If Not net.Position.IsEmpty() OrElse Not net.Dimension.IsEmpty Then
+            If Not net.Center.IsEmpty() OrElse Not net.Dimension.IsEmpty Then
                 _xmlTextWriter.WriteStartElement("graphics")
-                If Not net.Position.IsEmpty Then
-                    writePosition(net.Position)
+                If Not net.Center.IsEmpty Then
+                    writePosition(net.Center)
                 End If
                 If Not net.Dimension.IsEmpty Then
                     writeDimension(net.Dimension)
@@ -1076,7 +1070,7 @@ Public Class XMLHandler
             writeOptionalPNMLAttribute("transformation", trans.Transformation)
 
             ' write extra information
-            If trans.ProcessingCostFixed = 0 AndAlso trans.ProcessingCostPerTimeUnit = 0 AndAlso trans.ProcessingTimeDeviation = 0 AndAlso trans.ProcessingTimeMean = 0 AndAlso Not trans.CanHaveOutputWeights AndAlso Not trans.IsEmitor AndAlso Not trans.IsCollector AndAlso trans.PossibleRoles.IsEmpty() Then
+            If trans.ProcessingCostFixed = 0 AndAlso trans.ProcessingCostPerTimeUnit = 0 AndAlso trans.ProcessingTimeDeviation = 0 AndAlso trans.ProcessingTimeMean = 0 AndAlso Not trans.IsXor AndAlso Not trans.IsEmitter AndAlso Not trans.IsCollector AndAlso trans.PossibleRoles.IsEmpty() Then
                 _xmlTextWriter.WriteEndElement()
                 Return
             End If
@@ -1087,7 +1081,7 @@ Public Class XMLHandler
             _xmlTextWriter.WriteAttributeString("tool", toolName)
             _xmlTextWriter.WriteAttributeString("version", toolVersion)
 
-            If trans.IsEmitor = True Then
+            If trans.IsEmitter = True Then
                 writeYasperAttribute("emitor", "true")
             End If
             If trans.IsCollector = True Then
@@ -1130,7 +1124,7 @@ Public Class XMLHandler
             End If
 
             ' output weights
-            If trans.CanHaveOutputWeights Then
+            If trans.IsXor Then
                 _xmlTextWriter.WriteStartElement("connectionWeights", YasperNamespace)
                 For Each refOrP As PNMLRefOrPlace In trans.Postset
                     If trans.OutputWeight(refOrP) <> 1 Then

@@ -15,6 +15,7 @@ Namespace PNML
                         ByVal map As IMap2Double _
                     ) As IMap2Double
         ReadOnly Property Domain() As System.Collections.IEnumerable
+        Default Property Item(ByVal orig As Object) As Double
     End Interface
 
     ''' <summary>
@@ -23,6 +24,7 @@ Namespace PNML
     Public Interface IPNMLArc2Point
         ReadOnly Property Clone() As IPNMLArc2Point
         ReadOnly Property Domain() As System.Collections.IEnumerable
+        Default Property Item(ByVal orig As PNMLArc) As System.Drawing.Point
     End Interface
 
     Public Delegate Function DoubleOperationDelegate( _

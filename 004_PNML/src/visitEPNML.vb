@@ -4,7 +4,8 @@ Option Explicit On
 Namespace PNML
 
     ''' <summary>
-    ''' Base visitor. Subclasses must handle all nine element kinds.
+    ''' Base visitor. Subclasses must handle the seven element kinds; inpages, comments and firing
+    ''' sequences are passed over unless a subclass handles them.
     ''' </summary>
     Public MustInherit Class visitEPNML
         Implements IVisitEPNML
@@ -24,9 +25,13 @@ Namespace PNML
         Public MustOverride Sub visitReferencePlace(ByVal refplace As PNML.PNMLReferencePlace) Implements PNML.IVisitEPNML.visitReferencePlace
         Public MustOverride Sub visitTransition(ByVal trans As PNML.PNMLTransition) Implements PNML.IVisitEPNML.visitTransition
         Public MustOverride Sub visitPage(ByVal page As PNML.PNMLPage) Implements PNML.IVisitEPNML.visitPage
-        Public MustOverride Sub visitInPage(ByVal inpage As PNML.PNMLInPage) Implements PNML.IVisitEPNML.visitInPage
-        Public MustOverride Sub visitComment(ByVal page As PNML.PNMLComment) Implements PNML.IVisitEPNML.visitComment
+        Public Overridable Sub visitInPage(ByVal inpage As PNML.PNMLInPage) Implements PNML.IVisitEPNML.visitInPage
+        End Sub
+        Public Overridable Sub visitComment(ByVal page As PNML.PNMLComment) Implements PNML.IVisitEPNML.visitComment
+        End Sub
         Public MustOverride Sub visitRole(ByVal role As PNML.PNMLRole) Implements PNML.IVisitEPNML.visitRole
+        Public Overridable Sub visitFiringSequence(ByVal fseq As PNML.Collections.PNMLFiringSequence) Implements PNML.IVisitEPNML.visitFiringSequence
+        End Sub
 
     End Class
 

@@ -172,7 +172,7 @@ Public MustInherit Class visitEPNMLAndDraw
     Private Shared Function gpRectangle(ByVal node As PNML.PNMLNode) As Rectangle
         Dim gp As New GraphicsPath
         Dim m As New Drawing2D.Matrix
-        If TypeOf node Is PNML.PNMLTransition AndAlso CType(node, PNML.PNMLTransition).firingSemantics = PNML.PNMLTransition.e_firingSemantics.diamond Then
+        If TypeOf node Is PNML.PNMLTransition AndAlso CType(node, PNML.PNMLTransition).firingSemantics = PNML.PNMLTransition.e_firingSemantics.xorSem Then
             m.RotateAt(45, New PointF(System.Convert.ToInt32(node.Left + node.Width / 2), node.Top), MatrixOrder.Append)
             gp.AddRectangle(New Rectangle(System.Convert.ToInt32(node.Left + node.Width / 2), node.Top, System.Convert.ToInt32(node.Width / Math.Sqrt(2)), System.Convert.ToInt32(node.Height / Math.Sqrt(2))))
         Else
@@ -266,7 +266,7 @@ Public MustInherit Class visitEPNMLAndDraw
     Protected Overridable Function NodeHitTest(ByVal node As PNML.PNMLNode, ByVal pt As Point) As Boolean
         Dim gp As New GraphicsPath
         Dim m As New Drawing2D.Matrix
-        If TypeOf node Is PNML.PNMLTransition AndAlso CType(node, PNML.PNMLTransition).firingSemantics = PNML.PNMLTransition.e_firingSemantics.diamond Then
+        If TypeOf node Is PNML.PNMLTransition AndAlso CType(node, PNML.PNMLTransition).firingSemantics = PNML.PNMLTransition.e_firingSemantics.xorSem Then
             m.RotateAt(45, New PointF(System.Convert.ToInt32(node.Left + node.Width / 2), node.Top), MatrixOrder.Append)
             gp.AddRectangle(New Rectangle(System.Convert.ToInt32(node.Left + node.Width / 2), node.Top, System.Convert.ToInt32(node.Width / Math.Sqrt(2)), System.Convert.ToInt32(node.Height / Math.Sqrt(2))))
         Else
@@ -871,7 +871,7 @@ Public MustInherit Class visitEPNMLAndDraw
 
             If elem.IsXOr AndAlso elem.IsMixedCase Then Return New HatchBrush(HatchStyle.DiagonalCross, Color.FromArgb(246, 125, 0), Color.Yellow)
             If elem.IsEmitter OrElse elem.IsCollector Then Return Brushes.Yellow
-            If elem.firingSemantics = PNML.PNMLTransition.e_firingSemantics.diamond Then Return New SolidBrush(Color.FromArgb(246, 125, 0))
+            If elem.firingSemantics = PNML.PNMLTransition.e_firingSemantics.xorSem Then Return New SolidBrush(Color.FromArgb(246, 125, 0))
             Return New SolidBrush(Color.FromArgb(153, 204, 0))
         End Get
     End Property
@@ -946,7 +946,7 @@ Public MustInherit Class visitEPNMLAndDraw
     Protected Overridable ReadOnly Property NodeShape(ByVal node As PNML.PNMLNode) As Shape
         Get
             If TypeOf node Is PNML.PNMLTransition AndAlso _
-            CType(node, PNML.PNMLTransition).firingSemantics = PNML.PNMLTransition.e_firingSemantics.diamond Then
+            CType(node, PNML.PNMLTransition).firingSemantics = PNML.PNMLTransition.e_firingSemantics.xorSem Then
                 Return Shape.diamond
             End If
             If TypeOf node Is PNML.PNMLRefOrPlace Then

@@ -234,7 +234,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         Dim penToUse As Pen = Me(CType(trans, PNMLNode), Me(CType(trans, PNMLNetElement)))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(trans)
 
-        If trans.firingSemantics = PNMLTransition.e_firingSemantics.diamond Then
+        If trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then
             x += width \ 2
             ' The rotated square keeps the original box as its diagonal. A width of 30 becomes a
             ' side of 21, whose diagonal is about 30. x first moves to the box's horizontal

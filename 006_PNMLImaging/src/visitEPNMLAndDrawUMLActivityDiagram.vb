@@ -99,7 +99,7 @@ Public Class visitEPNMLAndDrawUMLActivityDiagram
 
     Private Shared Function isXOR(ByVal process As Core.PNMLProcess) As Boolean
         If TypeOf process Is Core.PNMLTransition AndAlso _
-        DirectCast(process, Core.PNMLTransition).firingSemantics = Core.PNMLTransition.e_firingSemantics.XOR Then
+        DirectCast(process, Core.PNMLTransition).firingSemantics = Core.PNMLTransition.e_firingSemantics.xorSem Then
             Return True
         Else
             Return False

@@ -517,7 +517,7 @@ Public NotInheritable Class PNMLGame
      ByVal tokenCase As PNMLCase) As PNMLPlaceMarking
         Get
             ' Only And fires from the whole preset. Every other semantics is handled as XOR.
-            If trans.firingSemantics = PNMLTransition.e_firingSemantics.And Then
+            If trans.firingSemantics = PNMLTransition.e_firingSemantics.andSem Then
                 Return Me.andConsumption(trans, tokenCase)
             Else
                 Return Me.xorConsumptionJoined(trans, tokenCase)
@@ -773,7 +773,7 @@ Public NotInheritable Class PNMLGame
             ' Only the first consumption found for the case is considered, not every combination
             ' of tokens.
             If Not (v Is Nothing) Then
-                If trans.firingSemantics = PNMLTransition.e_firingSemantics.And Then
+                If trans.firingSemantics = PNMLTransition.e_firingSemantics.andSem Then
                     resultSet.Add(v)
                 Else
                     If v.HasNoTokens Then resultSet.Add(v) : Return resultSet
@@ -944,7 +944,7 @@ Public NotInheritable Class PNMLGame
         '' and for the said place a count larger than one
         '' Say I need 1 but they give me 50
         '' The check should be for all cases, not only for one (besides empty case)
-        If nt > 1 AndAlso trans.firingSemantics = PNMLTransition.e_firingSemantics.XOr Then Return Nothing
+        If nt > 1 AndAlso trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then Return Nothing
 
         ' The consumption must name at least as many places as the preset holds. Only the numbers
         ' are compared here.
@@ -1002,7 +1002,7 @@ Public NotInheritable Class PNMLGame
         '' and for the said place a count larger than one
         '' Say I need 1 but they give me 50
         '' The check should be for all cases, not only for one (besides empty case)
-        If nt > 1 AndAlso trans.firingSemantics = PNMLTransition.e_firingSemantics.XOr Then Throw New System.Exception("An XOR transition can only fire from one place PER firing")
+        If nt > 1 AndAlso trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then Throw New System.Exception("An XOR transition can only fire from one place PER firing")
         For Each p As PNMLPlace In consToCase
             If nt = 0 Then Throw New System.Exception("The consumption is missing a place")
             nt = nt - 1
@@ -1230,7 +1230,7 @@ Public NotInheritable Class PNMLGame
         '' if it is an XOR transition
         '' choose random
         '' assume only one place will get tokens
-        If trans.firingSemantics = PNMLTransition.e_firingSemantics.XOr Then
+        If trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then
             Dim xorTargets As IPNMLPlaceBagRO = trans.PostDerefBag
             ' For XOR, a missing target, or one that is not in the postset, is replaced by a
             ' random output. With an empty postset xorTarget stays as passed.
@@ -1270,7 +1270,7 @@ Public NotInheritable Class PNMLGame
 
             ' And semantics writes to every output place, XOR only to the place of xorTarget. Each
             ' arc adds job.work NrTokensProduced times; with a weight of 2 it is added twice.
-            If trans.firingSemantics = PNMLTransition.e_firingSemantics.And OrElse t2pArc.placeNode.MyPlace Is _
+            If trans.firingSemantics = PNMLTransition.e_firingSemantics.andSem OrElse t2pArc.placeNode.MyPlace Is _
             xorTarget.MyPlace _
             Then
                 For k As Integer = 1 To t2pArc.NrTokensProduced
@@ -1337,7 +1337,7 @@ Public NotInheritable Class PNMLGame
             trans4production.AddRange(Me.State.transitionMarking.TransitionsToProduceNext)
             For Each t As PNMLTransition In trans4production
                 '' XOR
-                If t.firingSemantics = PNMLTransition.e_firingSemantics.XOr Then
+                If t.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then
                     ' XOR jobs are produced here only when the output place is unambiguous. The
                     ' others are left for an explicit target.
                     While Me.CanProduceAsXor(t) AndAlso Me.TryToProduce(t, Nothing)

@@ -120,7 +120,7 @@ Public Class PNMLSimulator
                 If transCandidate Is Nothing Then Exit While
                 ' Under AND semantics, or with no input places, the transition consumes from
                 ' all its inputs at once.
-                If transCandidate.firingSemantics = PNMLTransition.e_firingSemantics.andSemantics _
+                If transCandidate.firingSemantics = PNMLTransition.e_firingSemantics.andSem _
                         OrElse transCandidate.Preset.IsEmpty Then
                     _game.TryToConsumeAsAnd(transCandidate, _game(transCandidate))
                 Else

@@ -6,7 +6,7 @@ Namespace PNML.Collections
 ''' reading a missing key returns the default.
 ''' </summary>
 Public Class Map2Integer
-    Implements PNML.IMap2Integer
+    Implements PNML.Collections.IMap2Integer
 
     Private _hash As Hashtable
     Private _defaultValue As Integer = 0
@@ -48,7 +48,7 @@ Public Class Map2Integer
         End Get
     End Property
 
-    Public Function ElementWise(ByVal op As IntegerOperationDelegate, ByVal map As IMap2Integer) As IMap2Integer _
+    Public Function ElementWise(ByVal op As IMap2Integer.IntegerOperationDelegate, ByVal map As IMap2Integer) As IMap2Integer _
         Implements IMap2Integer.ElementWise
 
         ' The result's default is op applied to both defaults. For example, subtracting a map with
@@ -68,7 +68,7 @@ Public Class Map2Integer
         Return res
     End Function
 
-    Public Property Item(ByVal orig As Object) As Integer
+    Default Public Property Item(ByVal orig As Object) As Integer Implements IMap2Integer.Item
         Get
             If _hash.ContainsKey(orig) Then
                 Return CInt(_hash(orig))

@@ -187,7 +187,7 @@ End Property
 ''' <summary>
 ''' Null and deleted arcs are dropped silently. Duplicates are kept here but rejected by PNMLArcs.
 ''' </summary>
-Overridable Sub Add(ByVal value As PNMLArc)
+Overridable Sub Add(ByVal value As PNMLArc) Implements IPNMLArcsCountable.Add
 	If value Is Nothing Then
 		Return
 	End If
@@ -197,7 +197,7 @@ Overridable Sub Add(ByVal value As PNMLArc)
 	list.Add(value)
 End Sub
 
-Overridable Sub Remove(ByVal value As PNMLArc)
+Overridable Sub Remove(ByVal value As PNMLArc) Implements IPNMLArcsCountable.Remove
 	list.Remove(value)
 End Sub
 
@@ -209,7 +209,7 @@ End Sub
 ''' <summary>
 ''' Returns the first arc in order, or Nothing when the sequence is empty.
 ''' </summary>
-Public ReadOnly Property One() As PNMLArc
+Public ReadOnly Property One() As PNMLArc Implements IPNMLArcsCountable.One
     Get
         Dim arc As PNMLArc
         Dim enumerator As IPNMLArcEnumerator = GetEnumerator()
@@ -221,7 +221,7 @@ Public ReadOnly Property One() As PNMLArc
     End Get
 End Property
 
-Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLArc
+Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLArc Implements IPNMLArcsCountable.Any
     Select Case list.Count
         Case 0
             Return Nothing
@@ -250,7 +250,7 @@ Public Function Count() As Integer Implements IPNMLArcsCountable.Count
     Return list.Count
 End Function
 
-Public Sub AddRange(ByVal items As IPNMLArcEnumerable)
+Public Sub AddRange(ByVal items As IPNMLArcEnumerable) Implements IPNMLArcsCountable.AddRange
     Dim arc As PNMLArc
     Dim enumerator As IPNMLArcEnumerator = items.GetEnumerator()
     While (enumerator.MoveNext())
@@ -259,7 +259,7 @@ Public Sub AddRange(ByVal items As IPNMLArcEnumerable)
     End While
 End Sub
 
-Public Sub RemoveRange(ByVal items As IPNMLArcEnumerable)
+Public Sub RemoveRange(ByVal items As IPNMLArcEnumerable) Implements IPNMLArcsCountable.RemoveRange
     Dim arc As PNMLArc
     Dim enumerator As IPNMLArcEnumerator = items.GetEnumerator()
     While (enumerator.MoveNext())
@@ -271,7 +271,7 @@ End Sub
 ''' <summary>
 ''' The copy is a PNMLArcs, so duplicate arcs collapse to one and deleted arcs are dropped.
 ''' </summary>
-Public Function Clone() As PNMLArcs
+Public Function Clone() As PNMLArcs Implements IPNMLArcsCountable.Clone
     Dim res As New PNMLArcs()
     res.AddRange(Me)
     Return res

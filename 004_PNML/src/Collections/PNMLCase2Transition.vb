@@ -12,7 +12,7 @@ Public Class PNMLCase2Transition
 
     Private _case2trans As Hashtable
 
-    Private ReadOnly Property Item(ByVal tokenCase As PNMLCase) As PNMLTransition Implements IPNMLCase2TransitionRO.Item
+    Private ReadOnly Property Item(ByVal tokenCase As PNMLCase) As PNMLTransition Implements IPNMLCase2TransitionRO.Of
         Get
             ' A case with no mapping yields Nothing, and MapTo overwrites any earlier mapping.
             If _case2trans.Contains(tokenCase) Then

@@ -118,7 +118,7 @@ Namespace PNML.Collections
             End Get
         End Property
 
-        Public Overridable Overloads Sub Add(ByVal value As PNMLCase)
+        Public Overridable Overloads Sub Add(ByVal value As PNMLCase) Implements IPNMLCasesCountable.Add
             ' Null and deleted cases are dropped without error, so Count may be unchanged after
             ' Add.
             If value Is Nothing OrElse value.Deleted Then Return
@@ -131,7 +131,7 @@ Namespace PNML.Collections
             Me.Clear()
         End Sub
 
-        Public Overridable Overloads Sub Remove(ByVal value As PNMLCase)
+        Public Overridable Overloads Sub Remove(ByVal value As PNMLCase) Implements IPNMLCasesCountable.Remove
             ' ArrayList.Remove drops only the first equal entry and does nothing when the case is
             ' absent.
             list.Remove(value)
@@ -141,7 +141,7 @@ Namespace PNML.Collections
             list.RemoveAt(i)
         End Sub
 
-        Public ReadOnly Property One() As PNMLCase
+        Public ReadOnly Property One() As PNMLCase Implements IPNMLCasesCountable.One
             Get
                 ' First case in enumeration order, or Nothing when empty.
                 For Each t As PNMLCase In Me
@@ -151,7 +151,7 @@ Namespace PNML.Collections
             End Get
         End Property
 
-        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLCase
+        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLCase Implements IPNMLCasesCountable.Any
             Select Case list.Count
                 Case 0
                     Return Nothing
@@ -167,7 +167,7 @@ Namespace PNML.Collections
         End Function
 
 
-        Public Function Contains(ByVal value As PNMLCase) As Boolean
+        Public Function Contains(ByVal value As PNMLCase) As Boolean Implements IPNMLCasesCountable.Contains
             Return list.Contains(value)
         End Function
 
@@ -175,15 +175,15 @@ Namespace PNML.Collections
             Return list.Count = 0
         End Function
 
-        Public Function IsSingleton() As Boolean
+        Public Function IsSingleton() As Boolean Implements IPNMLCasesCountable.IsSingleton
             Return list.Count = 1
         End Function
 
-        Public Function Count() As Integer
+        Public Function Count() As Integer Implements IPNMLCasesCountable.Count
             Return list.Count
         End Function
 
-        Public Overloads Sub AddRange(ByVal items As IPNMLCaseEnumerable)
+        Public Overloads Sub AddRange(ByVal items As IPNMLCaseEnumerable) Implements IPNMLCasesCountable.AddRange
             Dim i As PNMLCase
             ' Each item goes through the overridable Add, so a subclass's set or up-stack rules
             ' apply to every item.
@@ -192,7 +192,7 @@ Namespace PNML.Collections
             Next
         End Sub
 
-        Public Overloads Sub RemoveRange(ByVal items As IPNMLCaseEnumerable)
+        Public Overloads Sub RemoveRange(ByVal items As IPNMLCaseEnumerable) Implements IPNMLCasesCountable.RemoveRange
             Dim i As PNMLCase
             ' items must not be backed by this sequence. Removing from the list while its
             ' ArrayList enumerator is open makes the next MoveNext throw.
@@ -201,14 +201,14 @@ Namespace PNML.Collections
             Next
         End Sub
 
-        Public Function Clone() As PNMLCases
+        Public Function Clone() As PNMLCases Implements IPNMLCasesCountable.Clone
             ' Always builds a PNMLCases set, so cloning a sequence or stack collapses duplicates
             ' and drops any cursor. The same case objects are added, not copies.
             Clone = New PNMLCases
             Clone.AddRange(Me)
         End Function
 
-        Public Overridable Overloads Sub Clear()
+        Public Overridable Overloads Sub Clear() Implements IPNMLCasesCountable.Clear
             list.Clear()
         End Sub
 

@@ -622,7 +622,7 @@ Namespace PNML.Collections
     ''' <summary>
     ''' The first element in list order, or Nothing when empty.
     ''' </summary>
-    Public ReadOnly Property One() As PNMLObject
+    Public ReadOnly Property One() As PNMLObject Implements IPNMLObjectsCountable.One
       Get
         Dim e As PNMLObject
         For Each e In Me
@@ -637,7 +637,7 @@ Namespace PNML.Collections
     ''' * Count) gives 0 to Count - 1; for example, 0.7 with 4 elements gives index 2. With fewer
     ''' than two elements the generator is not called.
     ''' </summary>
-    Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLObject
+    Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLObject Implements IPNMLObjectsCountable.Any
       Select Case list.Count
         Case 0
           Return Nothing
@@ -687,7 +687,7 @@ Namespace PNML.Collections
     ''' Always returns a PNMLObjects, so duplicates from a plain sequence or stack collapse to one.
     ''' The elements are shared with this sequence, not copied.
     ''' </summary>
-    Public Function Clone() As PNMLObjects
+    Public Function Clone() As PNMLObjects Implements IPNMLObjectsCountable.Clone
       Dim result As New PNMLObjects
       result.AddRange(Me)
       Return result
@@ -861,7 +861,7 @@ Namespace PNML.Collections
       list.RemoveAt(i)
     End Sub
 
-    Public ReadOnly Property One() As PNMLPagePlaceArc
+    Public ReadOnly Property One() As PNMLPagePlaceArc Implements IPNMLPagePlaceArcsCountable.One
       Get
         Dim e As PNMLPagePlaceArc
         For Each e In Me
@@ -871,7 +871,7 @@ Namespace PNML.Collections
       End Get
     End Property
 
-    Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLPagePlaceArc
+    Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLPagePlaceArc Implements IPNMLPagePlaceArcsCountable.Any
       Select Case list.Count
         Case 0
           Return Nothing
@@ -918,7 +918,7 @@ Namespace PNML.Collections
     ''' Always returns a PNMLPagePlaceArcs, so duplicates collapse to one. The arcs are shared, not
     ''' copied.
     ''' </summary>
-    Public Function Clone() As PNMLPagePlaceArcs
+    Public Function Clone() As PNMLPagePlaceArcs Implements IPNMLPagePlaceArcsCountable.Clone
       Dim result As New PNMLPagePlaceArcs
       result.AddRange(Me)
       Return result
@@ -1088,7 +1088,7 @@ Namespace PNML.Collections
       list.RemoveAt(i)
     End Sub
 
-    Public ReadOnly Property One() As PNMLPage
+    Public ReadOnly Property One() As PNMLPage Implements IPNMLPagesCountable.One
       Get
         Dim e As PNMLPage
         For Each e In Me
@@ -1098,7 +1098,7 @@ Namespace PNML.Collections
       End Get
     End Property
 
-    Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLPage
+    Public Function Any(ByVal gen As IUniform01RandomGenerator) As PNMLPage Implements IPNMLPagesCountable.Any
       Select Case list.Count
         Case 0
           Return Nothing
@@ -1144,7 +1144,7 @@ Namespace PNML.Collections
     ''' <summary>
     ''' Always returns a PNMLPages, so duplicates collapse to one. The pages are shared, not copied.
     ''' </summary>
-    Public Function Clone() As PNMLPages
+    Public Function Clone() As PNMLPages Implements IPNMLPagesCountable.Clone
       Dim result As New PNMLPages
       result.AddRange(Me)
       Return result
@@ -1214,7 +1214,7 @@ Namespace PNML.Collections
     ''' A new table is created instead of clearing the old one, so an enumerator taken before Clear
     ''' keeps walking the old contents.
     ''' </summary>
-    Public Sub Clear() Implements IPNMLPlaceBagRO.Clear
+    Public Sub Clear() Implements IPNMLPlaceBagWO.Clear
       _counts = New Hashtable
       _totalCount = 0
     End Sub

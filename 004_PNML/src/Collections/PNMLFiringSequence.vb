@@ -274,9 +274,22 @@ Namespace PNML.Collections
 
         End Sub
 
-        Public Overrides Sub Offset(ByVal dx As Integer, ByVal dy As Integer)
+        ''' <summary>
+        ''' A firing sequence has no position: it does not move and has no centre.
+        ''' </summary>
+        Public Overrides ReadOnly Property HasPosition() As Boolean
+            Get
+                Return False
+            End Get
+        End Property
 
-        End Sub
+        Public Overrides Property Center() As Point
+            Get
+                Return Point.Empty
+            End Get
+            Set(ByVal value As Point)
+            End Set
+        End Property
 
         ''' <summary>
         ''' Firings that share one time, kept in insertion order.
@@ -310,7 +323,7 @@ Namespace PNML.Collections
 
         End Class
 
-        Public Overrides Sub _copyTo(ByVal net As PNMLNet, ByVal old2new As PNMLNetElementBijection)
+        Public Overrides Sub CopyToUsing(ByVal net As PNMLNet, ByVal old2new As PNMLNetElementBijection)
 
         End Sub
 

@@ -118,7 +118,7 @@ Namespace PNML.Collections
             End Get
         End Property
 
-        Public Overridable Overloads Sub Add(ByVal value As PNMLHalfFiring)
+        Public Overridable Overloads Sub Add(ByVal value As PNMLHalfFiring) Implements IPNMLHalfFiringsCountable.Add
             ' Null and deleted half firings are ignored silently, so Add may leave Count
             ' unchanged.
             If value Is Nothing OrElse value.Deleted Then Return
@@ -131,7 +131,7 @@ Namespace PNML.Collections
             Me.Clear()
         End Sub
 
-        Public Overridable Overloads Sub Remove(ByVal value As PNMLHalfFiring)
+        Public Overridable Overloads Sub Remove(ByVal value As PNMLHalfFiring) Implements IPNMLHalfFiringsCountable.Remove
             ' Removes only the first equal entry; an absent value is a no-op.
             list.Remove(value)
         End Sub
@@ -140,7 +140,7 @@ Namespace PNML.Collections
             list.RemoveAt(i)
         End Sub
 
-        Public ReadOnly Property One() As PNMLHalfFiring
+        Public ReadOnly Property One() As PNMLHalfFiring Implements IPNMLHalfFiringsCountable.One
             Get
                 ' First half firing in enumeration order, or Nothing when the sequence is empty.
                 For Each t As PNMLHalfFiring In Me
@@ -150,7 +150,7 @@ Namespace PNML.Collections
             End Get
         End Property
 
-        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLHalfFiring
+        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLHalfFiring Implements IPNMLHalfFiringsCountable.Any
             Select Case list.Count
                 Case 0
                     Return Nothing
@@ -166,7 +166,7 @@ Namespace PNML.Collections
         End Function
 
 
-        Public Function Contains(ByVal value As PNMLHalfFiring) As Boolean
+        Public Function Contains(ByVal value As PNMLHalfFiring) As Boolean Implements IPNMLHalfFiringsCountable.Contains
             Return list.Contains(value)
         End Function
 
@@ -174,15 +174,15 @@ Namespace PNML.Collections
             Return list.Count = 0
         End Function
 
-        Public Function IsSingleton() As Boolean
+        Public Function IsSingleton() As Boolean Implements IPNMLHalfFiringsCountable.IsSingleton
             Return list.Count = 1
         End Function
 
-        Public Function Count() As Integer
+        Public Function Count() As Integer Implements IPNMLHalfFiringsCountable.Count
             Return list.Count
         End Function
 
-        Public Overloads Sub AddRange(ByVal items As IPNMLHalfFiringEnumerable)
+        Public Overloads Sub AddRange(ByVal items As IPNMLHalfFiringEnumerable) Implements IPNMLHalfFiringsCountable.AddRange
             Dim i As PNMLHalfFiring
             ' Each item passes through the overridable Add, so a subclass's set or up-stack rules
             ' apply to every item.
@@ -191,7 +191,7 @@ Namespace PNML.Collections
             Next
         End Sub
 
-        Public Overloads Sub RemoveRange(ByVal items As IPNMLHalfFiringEnumerable)
+        Public Overloads Sub RemoveRange(ByVal items As IPNMLHalfFiringEnumerable) Implements IPNMLHalfFiringsCountable.RemoveRange
             Dim i As PNMLHalfFiring
             ' items must not be backed by this sequence, because removing while its ArrayList
             ' enumerator is open makes the next MoveNext throw.
@@ -200,14 +200,14 @@ Namespace PNML.Collections
             Next
         End Sub
 
-        Public Function Clone() As PNMLHalfFirings
+        Public Function Clone() As PNMLHalfFirings Implements IPNMLHalfFiringsCountable.Clone
             ' The copy is always a PNMLHalfFirings set, so duplicates collapse and any cursor is
             ' lost. The same half firing objects are added, not copies.
             Clone = New PNMLHalfFirings
             Clone.AddRange(Me)
         End Function
 
-        Public Overridable Overloads Sub Clear()
+        Public Overridable Overloads Sub Clear() Implements IPNMLHalfFiringsCountable.Clear
             list.Clear()
         End Sub
 

@@ -395,7 +395,7 @@ Namespace PNML.Collections
 #Region "Add, Remove"
 
     Public Overridable Overloads Sub Add(ByVal value As _
-                     PNMLNetElement)
+                     PNMLNetElement) Implements IPNMLNetElementsCountable.Add
       ' Nothing and elements already marked deleted are ignored without error, so Count may not
       ' grow after Add.
       If (value Is Nothing) Then Return
@@ -406,7 +406,7 @@ Namespace PNML.Collections
         Public Overridable Overloads Sub Remove _
                                          ( _
                                           ByVal value As PNMLNetElement _
-                                         )
+                                         ) Implements IPNMLNetElementsCountable.Remove
 
           ' ArrayList.Remove drops only the first equal entry and does nothing when none is
           ' present.
@@ -429,7 +429,7 @@ Namespace PNML.Collections
 #End Region ' Add, Remove
 #Region "One, Any"
 
-        Public ReadOnly Property One As PNMLNetElement
+        Public ReadOnly Property One As PNMLNetElement Implements IPNMLNetElementsCountable.One
 
           Get
 
@@ -455,7 +455,7 @@ Namespace PNML.Collections
         ''' <summary>
         ''' Random pick. The generator is consulted only when there are two or more items.
         ''' </summary>
-        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLNetElement
+        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLNetElement Implements IPNMLNetElementsCountable.Any
 
             Select Case list.Count
 
@@ -484,20 +484,20 @@ Namespace PNML.Collections
         Public Function Contains _
                         ( _
                          ByVal value As PNMLNetElement _
-                        ) As Boolean
+                        ) As Boolean Implements IPNMLNetElementsCountable.Contains
 
             ' Membership is by Object.Equals through ArrayList.Contains, which is a linear scan.
             Return list.Contains(value)
 
         End Function  'Contains
 
-        Public Function IsEmpty() As Boolean
+        Public Function IsEmpty() As Boolean Implements IPNMLNetElementsCountable.IsEmpty
 
             Return (list.Count = 0)
 
         End Function  'IsEmpty
 
-        Public Function IsSingleton() As Boolean
+        Public Function IsSingleton() As Boolean Implements IPNMLNetElementsCountable.IsSingleton
 
             Return (list.Count = 1)
 
@@ -522,7 +522,7 @@ Namespace PNML.Collections
         Public Sub AddRange _
                    ( _
                     ByVal items As IPNMLNetElementEnumerable _
-                   )
+                   ) Implements IPNMLNetElementsCountable.AddRange
 
             Dim item As PNMLNetElement
             ' items must not be backed by this same list if any Add would change it, because the
@@ -544,7 +544,7 @@ Namespace PNML.Collections
         Public Sub RemoveRange _
                    ( _
                     ByVal items As IPNMLNetElementEnumerable _
-                   )
+                   ) Implements IPNMLNetElementsCountable.RemoveRange
 
             Dim item As PNMLNetElement
             Dim etor As IPNMLNetElementEnumerator = items.GetEnumerator()
@@ -564,7 +564,7 @@ Namespace PNML.Collections
         ''' </summary>
         Public Function Clone _
                         ( _
-                        ) As PNMLNetElements
+                        ) As PNMLNetElements Implements IPNMLNetElementsCountable.Clone
 
             Dim result As PNMLNetElements = New PNMLNetElements()
             result.AddRange(Me)
@@ -982,7 +982,7 @@ Namespace PNML.Collections
 #Region "Add, Remove"
 
     Public Overridable Overloads Sub Add(ByVal value As _
-                     PNMLNet)
+                     PNMLNet) Implements IPNMLNetsCountable.Add
       ' Nothing and deleted nets are ignored without error.
       If (value Is Nothing) Then Return
       If (value.Deleted) Then Return
@@ -992,7 +992,7 @@ Namespace PNML.Collections
         Public Overridable Overloads Sub Remove _
                                          ( _
                                           ByVal value As PNMLNet _
-                                         )
+                                         ) Implements IPNMLNetsCountable.Remove
 
           list.Remove(value)
 
@@ -1010,7 +1010,7 @@ Namespace PNML.Collections
 #End Region ' Add, Remove
 #Region "One, Any"
 
-        Public ReadOnly Property One As PNMLNet
+        Public ReadOnly Property One As PNMLNet Implements IPNMLNetsCountable.One
 
           Get
 
@@ -1031,7 +1031,7 @@ Namespace PNML.Collections
 
         End Property  'One
 
-        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLNet
+        Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLNet Implements IPNMLNetsCountable.Any
 
             Select Case list.Count
 
@@ -1060,19 +1060,19 @@ Namespace PNML.Collections
         Public Function Contains _
                         ( _
                          ByVal value As PNMLNet _
-                        ) As Boolean
+                        ) As Boolean Implements IPNMLNetsCountable.Contains
 
             Return list.Contains(value)
 
         End Function  'Contains
 
-        Public Function IsEmpty() As Boolean
+        Public Function IsEmpty() As Boolean Implements IPNMLNetsCountable.IsEmpty
 
             Return (list.Count = 0)
 
         End Function  'IsEmpty
 
-        Public Function IsSingleton() As Boolean
+        Public Function IsSingleton() As Boolean Implements IPNMLNetsCountable.IsSingleton
 
             Return (list.Count = 1)
 
@@ -1096,7 +1096,7 @@ Namespace PNML.Collections
         Public Sub AddRange _
                    ( _
                     ByVal items As IPNMLNetEnumerable _
-                   )
+                   ) Implements IPNMLNetsCountable.AddRange
 
             Dim item As PNMLNet
             Dim etor As IPNMLNetEnumerator = items.GetEnumerator()
@@ -1112,7 +1112,7 @@ Namespace PNML.Collections
         Public Sub RemoveRange _
                    ( _
                     ByVal items As IPNMLNetEnumerable _
-                   )
+                   ) Implements IPNMLNetsCountable.RemoveRange
 
             Dim item As PNMLNet
             Dim etor As IPNMLNetEnumerator = items.GetEnumerator()
@@ -1131,7 +1131,7 @@ Namespace PNML.Collections
         ''' </summary>
         Public Function Clone _
                         ( _
-                        ) As PNMLNets
+                        ) As PNMLNets Implements IPNMLNetsCountable.Clone
 
             Dim result As PNMLNets = New PNMLNets()
             result.AddRange(Me)

@@ -351,7 +351,7 @@ Namespace PNML.Collections
 #Region "Add, Remove"
 
     Public Overridable Overloads Sub Add(ByVal value As _
-                     PNMLNode)
+                     PNMLNode) Implements IPNMLNodesCountable.Add
       ' Nothing and deleted nodes are dropped without error.
       If (value Is Nothing) Then Return
       If (value.Deleted) Then Return
@@ -361,7 +361,7 @@ Namespace PNML.Collections
     Public Overridable Overloads Sub Remove _
                                      ( _
                                       ByVal value As PNMLNode _
-                                     )
+                                     ) Implements IPNMLNodesCountable.Remove
 
       ' Removes only the first equal entry; absent values are ignored.
       list.Remove(value)
@@ -380,7 +380,7 @@ Namespace PNML.Collections
 #End Region ' Add, Remove
 #Region "One, Any"
 
-    Public ReadOnly Property One As PNMLNode
+    Public ReadOnly Property One As PNMLNode Implements IPNMLNodesCountable.One
 
       Get
 
@@ -402,7 +402,7 @@ Namespace PNML.Collections
 
     End Property  'One
 
-    Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLNode
+    Public Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNMLNode Implements IPNMLNodesCountable.Any
 
         Select Case list.Count
 
@@ -431,19 +431,19 @@ Namespace PNML.Collections
     Public Function Contains _
                     ( _
                      ByVal value As PNMLNode _
-                    ) As Boolean
+                    ) As Boolean Implements IPNMLNodesCountable.Contains
 
       Return list.Contains(value)
 
     End Function  'Contains
 
-    Public Function IsEmpty() As Boolean
+    Public Function IsEmpty() As Boolean Implements IPNMLNodesCountable.IsEmpty
 
       Return (list.Count = 0)
 
     End Function  'IsEmpty
 
-    Public Function IsSingleton() As Boolean
+    Public Function IsSingleton() As Boolean Implements IPNMLNodesCountable.IsSingleton
 
       Return (list.Count = 1)
 
@@ -467,7 +467,7 @@ Namespace PNML.Collections
         Public Sub AddRange _
                    ( _
                     ByVal items As IPNMLNodeEnumerable _
-                   )
+                   ) Implements IPNMLNodesCountable.AddRange
 
             Dim item As PNMLNode
             Dim etor As IPNMLNodeEnumerator = items.GetEnumerator()
@@ -483,7 +483,7 @@ Namespace PNML.Collections
     Public Sub RemoveRange _
                ( _
                 ByVal items As IPNMLNodeEnumerable _
-               )
+               ) Implements IPNMLNodesCountable.RemoveRange
 
       Dim item As PNMLNode
       Dim etor As IPNMLNodeEnumerator = items.GetEnumerator()
@@ -502,7 +502,7 @@ Namespace PNML.Collections
     ''' </summary>
     Public Function Clone _
                     ( _
-                    ) As PNMLNodes
+                    ) As PNMLNodes Implements IPNMLNodesCountable.Clone
 
       Dim result As PNMLNodes = New PNMLNodes()
       result.AddRange(Me)

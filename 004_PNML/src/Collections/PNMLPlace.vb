@@ -13,9 +13,10 @@ Namespace PNML.Collections
             _placeMarking = New Hashtable
         End Sub
 
-        Public Overridable Function Item( _
+        Default Public Overridable ReadOnly Property Item( _
             ByVal place As PNMLPlace) As IPNMLTokenBag _
             Implements IPNMLPlaceMarking.Item
+            Get
             Dim tokens As IPNMLTokenBag
             If _placeMarking.Contains(place) Then
                 tokens = DirectCast(_placeMarking(place), IPNMLTokenBag)
@@ -47,7 +48,8 @@ Namespace PNML.Collections
                 End If
             End If
             Return tokens
-        End Function
+            End Get
+        End Property
 
         Public ReadOnly Property HasPlaces() As Boolean Implements IPNMLPlaceMarking.HasPlaces
             Get

@@ -68,19 +68,19 @@ Namespace PNML.Collections
             End Select
         End Function
 
-        Public Function Contains(ByVal value As PNMLRefOrPlace) As Boolean Implements IPNMLRefOrPlacesCountable.Contains, IPNMLRefOrPlacesCountableRO.Contains
+        Public Function Contains(ByVal value As PNMLRefOrPlace) As Boolean Implements IPNMLRefOrPlacesCountable.Contains
             Return list.Contains(value)
         End Function
 
-        Public Function IsEmpty() As Boolean Implements IPNMLRefOrPlacesCountable.IsEmpty, IPNMLRefOrPlacesCountableRO.IsEmpty
+        Public Function IsEmpty() As Boolean Implements IPNMLRefOrPlacesCountable.IsEmpty
             Return list.Count = 0
         End Function
 
-        Public Function IsSingleton() As Boolean Implements IPNMLRefOrPlacesCountable.IsSingleton, IPNMLRefOrPlacesCountableRO.IsSingleton
+        Public Function IsSingleton() As Boolean Implements IPNMLRefOrPlacesCountable.IsSingleton
             Return list.Count = 1
         End Function
 
-        Public Function Count() As Integer Implements IPNMLRefOrPlacesCountable.Count, IPNMLRefOrPlacesCountableRO.Count
+        Public Function Count() As Integer Implements IPNMLRefOrPlacesCountable.Count
             Return list.Count
         End Function
 

@@ -67,19 +67,19 @@ Namespace PNML.Collections
             End Select
         End Function
 
-        Public Function Contains(ByVal value As PNMLRole) As Boolean Implements IPNMLRolesCountable.Contains, IPNMLRolesCountableRO.Contains
+        Public Function Contains(ByVal value As PNMLRole) As Boolean Implements IPNMLRolesCountable.Contains
             Return list.Contains(value)
         End Function
 
-        Public Function IsEmpty() As Boolean Implements IPNMLRolesCountable.IsEmpty, IPNMLRolesCountableRO.IsEmpty
+        Public Function IsEmpty() As Boolean Implements IPNMLRolesCountable.IsEmpty
             Return list.Count = 0
         End Function
 
-        Public Function IsSingleton() As Boolean Implements IPNMLRolesCountable.IsSingleton, IPNMLRolesCountableRO.IsSingleton
+        Public Function IsSingleton() As Boolean Implements IPNMLRolesCountable.IsSingleton
             Return list.Count = 1
         End Function
 
-        Public Function Count() As Integer Implements IPNMLRolesCountable.Count, IPNMLRolesCountableRO.Count
+        Public Function Count() As Integer Implements IPNMLRolesCountable.Count
             Return list.Count
         End Function
 

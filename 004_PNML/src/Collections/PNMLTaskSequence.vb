@@ -47,7 +47,7 @@ Public Class PNMLTaskSequence
     ''' <summary>
     ''' Returns the earliest-added task, or Nothing when the sequence is empty.
     ''' </summary>
-    Public ReadOnly Property One() As PNMLTask Implements IPNMLTaskSequenceRO.One, IPNMLTaskEnumerableRO.One
+    Public ReadOnly Property One() As PNMLTask Implements IPNMLTaskSequenceRO.One
         ' In effect choose "at random" (non-deterministically)
         Get
             For Each place As PNMLTask In Me
@@ -73,14 +73,13 @@ Public Class PNMLTaskSequence
     Public Overloads Function Contains(ByVal value As PNMLTask) As Boolean Implements IPNMLTaskEnumerableRO.Contains
         Return list.Contains(value)
     End Function
-    Public Function IsEmpty() As Boolean Implements IPNMLTaskEnumerableRO.IsEmpty,
-            IPNMLTaskSequenceRO.IsEmpty
+    Public Function IsEmpty() As Boolean Implements IPNMLTaskEnumerableRO.IsEmpty
         Return (list.Count = 0)
     End Function
-    Public Function IsSingleton() As Boolean Implements IPNMLTaskSequenceRO.IsSingleton, IPNMLTaskEnumerableRO.IsSingleton
+    Public Function IsSingleton() As Boolean Implements IPNMLTaskSequenceRO.IsSingleton
         Return (list.Count = 1)
     End Function
-    Public Function Count() As Integer Implements IPNMLTasksCountable.Count, IPNMLTaskEnumerableRO.Count, IPNMLTaskSequenceRO.Count
+    Public Function Count() As Integer Implements IPNMLTasksCountable.Count
         Return list.Count
     End Function
 
@@ -99,7 +98,7 @@ Public Class PNMLTaskSequence
     ''' The result is a PNMLTasks, not a PNMLTaskSequence. Its contents go through that class's
     ''' AddRange.
     ''' </summary>
-    Public Overloads Function Clone() As PNMLTasks
+    Public Overloads Function Clone() As PNMLTasks Implements IPNMLTasksCountable.Clone
         Dim newTasks As New PNMLTasks
         newTasks.AddRange(Me)
         Return newTasks

@@ -192,10 +192,9 @@ Public Interface IPNMLPlaceMarkingRO
     Inherits IPNMLPlaceBagRO
 
     ''' <summary>
-    ''' Item is a plain Function, not a Default property, so it must be called as
-    ''' marking.Item(place), not marking(place).
+    ''' Item is the Default property, so a marking is indexed as marking(place).
     ''' </summary>
-    Function Item(ByVal place As PNMLPlace) As IPNMLTokenBag
+    Default ReadOnly Property Item(ByVal place As PNMLPlace) As IPNMLTokenBag
     ReadOnly Property HasPlaces() As Boolean
     ReadOnly Property HasNoTokens() As Boolean
     ReadOnly Property HasTokensInMultiplePlaces() As Boolean

@@ -222,14 +222,14 @@ Namespace PNML.Collections
     End Interface
 
     ''' <summary>
-    ''' Arcs follow the same pattern. Clone returns PNMLArcs from the PNML namespace.
+    ''' Arcs follow the same pattern.
     ''' </summary>
     Public Interface IPNMLArcsRO
         Inherits PNML.Collections.IPNMLArcEnumerable
         ReadOnly Property One() As PNML.PNMLArc
         Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNML.PNMLArc
         Function Contains(ByVal value As PNML.PNMLArc) As Boolean
-        Function Clone() As PNML.PNMLArcs
+        Function Clone() As PNML.Collections.PNMLArcs
         Function IsSingleton() As Boolean ' contains exactly one element
         Function IsEmpty() As Boolean
     End Interface
@@ -254,14 +254,14 @@ Namespace PNML.Collections
     End Interface
 
     ''' <summary>
-    ''' Nets follow the same pattern. Clone returns PNMLNets from the PNML namespace.
+    ''' Nets follow the same pattern.
     ''' </summary>
     Public Interface IPNMLNetsRO
         Inherits PNML.Collections.IPNMLNetEnumerable
         ReadOnly Property One() As PNML.PNMLNet
         Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNML.PNMLNet
         Function Contains(ByVal value As PNML.PNMLNet) As Boolean
-        Function Clone() As PNML.PNMLNets
+        Function Clone() As PNML.Collections.PNMLNets
         Function IsSingleton() As Boolean ' contains exactly one element
         Function IsEmpty() As Boolean
     End Interface
@@ -292,7 +292,7 @@ Namespace PNML.Collections
         Inherits IIPNMLActorEnumerable
         Function Any(ByVal gen As PNMLUtilities.IUniform01RandomGenerator) As PNML.IPNMLActor
         Function Contains(ByVal value As PNML.IPNMLActor) As Boolean
-        Function Clone() As PNML.PNMLIActors
+        Function Clone() As PNML.Collections.PNMLIActors
         Function IsSingleton() As Boolean ' contains exactly one element
         Function IsEmpty() As Boolean
     End Interface
@@ -389,6 +389,7 @@ Namespace PNML.Collections
                         ByVal map As IMap2Integer _
                     ) As IMap2Integer
         ReadOnly Property Domain() As System.Collections.IEnumerable
+        Default Property Item(ByVal orig As Object) As Integer
         ''' <summary>
         ''' Declared so that a text form is part of the contract.
         ''' </summary>
