@@ -104,6 +104,11 @@ Public Class XMLHandler
         End If
     End Sub
 
+    Public Sub ExportPNML(ByVal doc As PNMLDocument, ByVal writer As XmlTextWriter)
+        Dim visitor As New visitCreateEPNMLFile(writer)
+        visitor.visitDocument(doc)
+    End Sub
+
     Public Sub ExportFSQ(ByVal fsq As PNML.Collections.PNMLFiringSequence)
         Dim visitor As New visitCreateEPNMLFile(xmlWriterToFile(Path.ChangeExtension(fsq.document.FilePath, ".fsq")))
         If Not visitor Is Nothing Then
@@ -1050,7 +1055,7 @@ Public Class XMLHandler
             writeObjectProperties(role)
             For Each a As IPNMLActor In role.Actors
                 _xmlTextWriter.WriteStartElement("actor")
-                writeOptionalPNMLAttribute("name", a.Name)
+                _xmlTextWriter.WriteElementString("text", a.Name)
                 _xmlTextWriter.WriteEndElement()
             Next
             _xmlTextWriter.WriteEndElement()
