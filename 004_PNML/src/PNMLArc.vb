@@ -3,6 +3,10 @@ Public MustInherit Class PNMLArc
   Inherits PNMLNetElement
 
   Private _supportPoints As New Collections.Points
+  ''' <summary>
+  ''' The size of the dot that marks a support point.
+  ''' </summary>
+  Public Shared ReadOnly SupportPointSize As New Size(6, 6)
   Property SupportPoints() As Collections.Points
     Get
       Return Me._supportPoints

@@ -28,6 +28,16 @@ Public MustInherit Class PNMLObject : Inherits Deletable : Implements IPNMLObjec
         CopyToUsing(net,New Collections.PNMLNetElementBijection)
     End Sub
     Public MustOverride Sub CopyToUsing(ByVal net As PNMLNet, ByVal old2new As Collections.PNMLNetElementBijection)
+    ''' <summary>
+    ''' The label to show: the name, the id, or "name (id)", as the two switches ask.
+    ''' </summary>
+    Public Function NameToDisplay(ByVal showName As Boolean, ByVal showId As Boolean) As String
+        Dim hasName As Boolean = showName AndAlso Name IsNot Nothing AndAlso Name <> ""
+        If hasName AndAlso showId Then Return Name + " (" + Id + ")"
+        If hasName Then Return Name
+        If showId Then Return Id
+        Return ""
+    End Function
     Public Overrides Function ToString() As String
         ' Falls back to the Id in parentheses when the name is Nothing or empty.
         If Name Is Nothing OrElse Name = "" Then Return "("+Id+")"

@@ -5,6 +5,12 @@ Partial Public Class PNMLSelection
     Inherits PNMLSingleNetElements
     Implements IPNMLSelection
 
+    ''' <summary>
+    ''' An empty selection; the first element added gives it its net.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New(CType(Nothing, PNMLNet))
+    End Sub
     Public Sub New(ByVal net As PNMLNet)
         MyBase.New(net)
     End Sub

@@ -235,6 +235,16 @@ Public MustInherit Class visitEPNMLAndDraw
         Return Nothing
     End Function
     ''' <summary>
+    ''' The visible elements of net that pt hits, nodes before arcs.
+    ''' </summary>
+    Public Function VisibleElements(ByVal net As PNML.PNMLNet, ByVal pt As Point) As PNML.Collections.PNMLNetElements
+        Dim result As New PNML.Collections.PNMLNetElements
+        For Each elem As PNML.PNMLNetElement In net.NodesThenArcsWithVirtual
+            If IsVisible(elem) AndAlso HitTest(elem, pt) Then result.Add(elem)
+        Next
+        Return result
+    End Function
+    ''' <summary>
     ''' Hittest the segments of the arc.
     ''' </summary>
     ''' <param name="arc"></param>

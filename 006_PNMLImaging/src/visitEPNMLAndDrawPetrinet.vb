@@ -33,7 +33,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
 #Region "Selection info"
     Private _selection As IPNMLSelection = New PNMLSelection
 
-    Default Protected Overrides ReadOnly Property IsSelected(ByVal elem As PNML.PNMLNetElement) As Boolean
+    Protected Overrides ReadOnly Property IsSelected(ByVal elem As PNML.PNMLNetElement) As Boolean
         Get
             Return _selection.Contains(elem)
         End Get
@@ -79,7 +79,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         If Not IsVisible(place) Then Exit Sub
         Dim rect As New Rectangle(place.Left, place.Top, place.Width, place.Height)
 
-        Dim penToUse As Pen = Me(CType(place, PNMLNode), Me(CType(place, PNMLNetElement)))
+        Dim penToUse As Pen = Me(CType(place, PNMLNode), IsSelected(place))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(place)
 
         If place.IsStore Then
@@ -127,7 +127,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
 
         Dim rect As New Rectangle(refPlace.Left, refPlace.Top, refPlace.Width, refPlace.Height)
 
-        Dim penToUse As Pen = Me(CType(refPlace, PNMLNode), Me(CType(refPlace, PNMLNetElement)))
+        Dim penToUse As Pen = Me(CType(refPlace, PNMLNode), IsSelected(refPlace))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(refPlace)
 
         'draw refPlace's symbol
@@ -191,7 +191,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
     '  If the node is a split node, draw a line from middle of node to middle top right half of node
     '    and middle of node to middle bottom right half of node
     Private Sub drawConnectionTypeMarks(ByVal trans As PNMLTransition)
-        Dim penToUse As New Pen(Me(CType(trans, PNMLNode), Me(CType(trans, PNMLNetElement))).Brush, 1)
+        Dim penToUse As New Pen(Me(CType(trans, PNMLNode), IsSelected(trans)).Brush, 1)
         penToUse.CustomEndCap = New AdjustableArrowCap(2, 2, True)
 
         ' Marks sit halfway between the edges and the centre. With Left 10, Width 40 and cX 30,
@@ -231,7 +231,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         Dim shadowOffsetWidth As Integer = shadowOffset.Width
         Dim shadowOffsetHeight As Integer = shadowOffset.Height
 
-        Dim penToUse As Pen = Me(CType(trans, PNMLNode), Me(CType(trans, PNMLNetElement)))
+        Dim penToUse As Pen = Me(CType(trans, PNMLNode), IsSelected(trans))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(trans)
 
         If trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then
@@ -325,7 +325,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         Dim x As Integer = page.cX - width / 2
         Dim y As Integer = page.cY - height / 2
 
-        Dim penToUse As Pen = Me(CType(page, PNMLNode), Me(CType(page, PNMLNetElement)))
+        Dim penToUse As Pen = Me(CType(page, PNMLNode), IsSelected(page))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(page)
 
         DrawFilledRectangle(x + shadowOffset.Width, y + shadowOffset.Height, width, height, shadowFill)
