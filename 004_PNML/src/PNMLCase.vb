@@ -17,8 +17,19 @@ Public NotInheritable Class PNMLCase
       Return Me._seqNr
     End Get
   End Property
+  Private _source As PNMLTransition
+  ''' <summary>
+  ''' The transition that emitted the case, or Nothing.
+  ''' </summary>
+  ReadOnly Property source() As PNMLTransition
+    Get
+      Return Me._source
+    End Get
+  End Property
   Public Sub New()
-    'for now, this is the only way to instantiaate cases
+  End Sub
+  Public Sub New(ByVal source As PNMLTransition)
+    Me._source = source
   End Sub
   Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
     ' Nothing or a non-case sorts after this case.

@@ -44,6 +44,32 @@ Public NotInheritable Class PNMLGameState
         End Get
     End Property
 
+    Private _now As Double = 0
+    ''' <summary>
+    ''' The simulated time, which starts at 0.
+    ''' </summary>
+    Public ReadOnly Property Now() As Double
+        Get
+            Return _now
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Moves Now to the next production time when there is one later than Now; False otherwise.
+    ''' </summary>
+    Public Function AdvanceToNextProductionTime() As Boolean
+        Dim t As Double = _transitionMarking.NextProductionTime
+        If Double.IsInfinity(t) OrElse t <= _now Then Return False
+        _now = t
+        Return True
+    End Function
+
+    Public ReadOnly Property AllTransitions() As IPNMLTransitionsRO
+        Get
+            Return _doc.AllTransitions()
+        End Get
+    End Property
+
     Private Function backup() As Object Implements IRestorable.Backup
         Return BackupTo(_doc)
     End Function
@@ -72,6 +98,7 @@ Public NotInheritable Class PNMLGameState
         ' source's, as in PNMLDocument.Clone.
         _placeMarking = s._placeMarking.CloneTo(_doc)
         _transitionMarking = s._transitionMarking.CloneTo(_doc)
+        _now = s._now
 
         Return
     End Sub

@@ -68,6 +68,12 @@ Public Class PNMLJob
         _processingTime = processingTime
     End Sub
 
+    ''' <summary>
+    ''' A job whose processing time is drawn later, by its transition.
+    ''' </summary>
+    Public Sub New(ByVal work As PNMLTokenContent, ByVal worker As IPNMLActor)
+        Me.New(work, worker, 0)
+    End Sub
     Public Function CloneTo(ByVal doc As PNMLDocument) As PNMLJob
         Dim p As IPNMLActor
         ' Players are not strongly copied,

@@ -9,6 +9,11 @@ Public NotInheritable Class PNMLTokenContent
             Return _case
         End Get
     End Property
+    Public ReadOnly Property tokenValue() As Object
+        Get
+            Return _value
+        End Get
+    End Property
     Sub New()
 
     End Sub

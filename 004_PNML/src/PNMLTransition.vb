@@ -757,9 +757,16 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
     ''' 2) allow setting all future times to the mean proc. time value at the time the net edit is terminated</para>.
     ''' </remarks>
     Public Function ProcessingCost(ByVal job As PNMLJob) As Double
+        Return ProcessingCost(job, job.ProcessingTime)
+    End Function
+
+    ''' <summary>
+    ''' The cost of job when it takes processingTime.
+    ''' </summary>
+    Public Function ProcessingCost(ByVal job As PNMLJob, ByVal processingTime As Double) As Double
         Try
             ' The cost is fixed plus rate times time: fixed 10, rate 2.5 and time 4 give 20.
-            ProcessingCost = Me.ProcessingCostFixed + Me.ProcessingCostPerTimeUnit * job.ProcessingTime
+            ProcessingCost = Me.ProcessingCostFixed + Me.ProcessingCostPerTimeUnit * processingTime
         Catch ex As OverflowException
             ProcessingCost = System.Double.PositiveInfinity
         End Try
@@ -824,6 +831,14 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
     ''' </summary>
     ''' <returns>Processing time.</returns>
     ''' <remarks></remarks>
+    ''' <summary>
+    ''' The time job takes: its own when the engine set one, else a new sample.
+    ''' </summary>
+    Public Function ProcessingTime(ByVal job As PNMLJob, ByVal gen As IUniform01RandomGenerator) As Double
+        If job IsNot Nothing AndAlso job.ProcessingTime > 0 Then Return job.ProcessingTime
+        Return ProcessingTime(gen)
+    End Function
+
     Public Function ProcessingTime(ByVal gen As IUniform01RandomGenerator) As Double
         ' Each call draws a fresh sample, so repeated calls for one job differ unless the caller
         ' stores the result.

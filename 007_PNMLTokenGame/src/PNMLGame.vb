@@ -568,7 +568,7 @@ Public NotInheritable Class PNMLGame
 
                 Dim pb As New PNMLPlaceBag
                 ' Each input place is tested on its own with its own arc weight.
-                pb.SetCount(p) = b.Count(p)
+                pb.SetCount(p, b.Count(p))
 
                 Dim c As PNMLPlaceMarking = Me.consumptionOf(trans, pb, tokenCase)
                 If Not (c Is Nothing) Then
@@ -630,7 +630,7 @@ Public NotInheritable Class PNMLGame
                         If n = 0 Then Exit For
                     End If
                 Next
-                nullCaseNeeded.SetCount(p) = n
+                nullCaseNeeded.SetCount(p, n)
 
             Next
             '' If all needed were extracted from empty case tokens (for all react)
@@ -1294,7 +1294,7 @@ Public NotInheritable Class PNMLGame
         If job.Equals(Nothing) Then Exit Sub
         ' The job is removed before the observers are notified, and they receive 0 as the
         ' processing time.
-        Me.State.transitionMarking.RemoveIfNext(trans, job)
+        Me.State.transitionMarking.RemoveSomeMatchIfNext(trans, job)
         Me._productionObservers.Notify(job, trans, 0)
     End Sub
 
