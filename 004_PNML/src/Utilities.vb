@@ -39,14 +39,14 @@ Public Module Converting
         Case "outflow"
           'the transition becomes behind the place of xorPlace
           'with the same weight as the original transition
-          Dim transInflow As PNMLTransition = Connect(arc.placeNode, xorPlace, "inflow").Transitions.One
+          Dim transInflow As PNMLTransition = Connect(arc.placeNode, xorPlace, "inflow").ArcsVirtual.One.Pin.Preset.One
           ' Each transition created toward an output place keeps the weight the original
           ' transition gave that place.
           transInflow.Weight = trans.OutputWeight(arc.placeNode)
         Case "biflow"
           'the place becomes postplace of xorPlace and the transition becomes behind 
           Connect(arc.placeNode, xorPlace, "outflow")
-          Dim transInflow As PNMLTransition = Connect(arc.placeNode, xorPlace, "inflow").Transitions.One
+          Dim transInflow As PNMLTransition = Connect(arc.placeNode, xorPlace, "inflow").ArcsVirtual.One.Pin.Preset.One
           transInflow.Weight = trans.OutputWeight(arc.placeNode)
       End Select
     Next

@@ -16,7 +16,10 @@ Friend Class Pnml2BitmapConverter
       Dim ios As Stream = Console.OpenStandardOutput()
       ' The image format is chosen from the extension with a leading dot, e.g. "png" gives ".png".
       Dim frm As Imaging.ImageFormat = PNMLImaging.Utilities.ImageFormat("." + _extension)
-      netToRender.Save(ios, frm)
+      ' Saved to memory first: some encoders (TIFF) need a seekable stream, which standard output is not.
+      Dim ms As New MemoryStream()
+      netToRender.Save(ms, frm)
+      ms.WriteTo(ios)
       ios.Close()
    End Sub
 

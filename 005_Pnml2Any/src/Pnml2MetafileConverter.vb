@@ -36,14 +36,17 @@ Friend Class Pnml2MetafileConverter
             h = Graphics.FromImage(result)
             h.DrawImage(netToRender, 0, 0)
          Finally
-            h.Dispose()
+            If h IsNot Nothing Then h.Dispose()
             ' The metafile is disposed before the stream is copied, so its records are complete
             ' when written.
-            result.Dispose()
+            If result IsNot Nothing Then result.Dispose()
          End Try
       Finally
-         g.ReleaseHdc(hdc)
-         g.Dispose()
+         ' When FromHwnd fails (no display), g is Nothing and its exception goes on unhidden.
+         If g IsNot Nothing Then
+            g.ReleaseHdc(hdc)
+            g.Dispose()
+         End If
       End Try
       ems.Position = 0
       ems.WriteTo(ios)
