@@ -1,0 +1,125 @@
+Imports System.IO
+Imports PNML
+
+Public Class PnmlIOTests
+
+    ''' <summary>
+    ''' A net with a marked place, a store, an AND, an XOR and a timed transition, a weighted arc,
+    ''' a page holding a reference place, and a role with two actors.
+    ''' </summary>
+    Private Shared Function richNet() As PNMLDocument
+        Dim doc As New PNMLDocument()
+        doc.Name = "rich"
+        Dim p1 As PNMLPlace = Place(doc, 40, 40, 3, "start")
+        Dim p2 As PNMLPlace = Place(doc, 160, 40)
+        Dim store As New PNMLPlace(True, False, New Point(100, 200), PNMLRefOrPlace.DefaultSize, doc)
+        Dim t1 As PNMLTransition = Trans(doc, 100, 40, False, "split")
+        t1.ProcessingTimeMean = 2.5
+        Dim t2 As PNMLTransition = Trans(doc, 220, 80, True)
+        Arc(p1, t1, True)
+        Arc(p2, t1, False, 2)
+        Arc(p2, t2, True)
+        Arc(p1, t2, False)
+        Dim storeArc As New PNMLTransPlaceArc("CR", t1, store)
+        Dim role As New PNMLRole("clerk", doc, "")
+        role.AddActor("ann")
+        role.AddActor("bob")
+        t1.AddRole(role)
+        Dim page As New PNMLPage(New Point(300, 80), New Size(40, 40), doc)
+        Dim pin As New PNMLReferencePlace(New Point(-20, 0), PNMLRefOrPlace.DefaultSize, p2, page.net)
+        Dim t3 As PNMLTransition = Trans(page.net, 20, 0)
+        Arc(pin, t3, True)
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub ARoundTripKeepsTheNet()
+        Dim doc As PNMLDocument = FromPnml(ToPnml(richNet()))
+        Assert.Equal("rich", doc.Name)
+        Assert.Equal(3, doc.place.Count)
+        Dim start As PNMLPlace = Nothing, p2 As PNMLPlace = Nothing, store As PNMLPlace = Nothing
+        For Each p As PNMLPlace In doc.place
+            If p.Name = "start" Then start = p Else If p.IsStore Then store = p Else p2 = p
+        Next
+        Assert.Equal(3, start.Marking.Count)
+        Assert.NotNull(store)
+        Dim split As PNMLTransition = Nothing, choice As PNMLTransition = Nothing
+        For Each t As PNMLTransition In doc.trans
+            If t.IsXor Then choice = t Else split = t
+        Next
+        Assert.Equal(2.5, split.ProcessingTimeMean)
+        Assert.Equal(2, split.PostDerefBag.Count(p2))
+        Assert.Equal("CR", split.ConnectingArcsFor("CR").One.FullType)
+        Assert.Equal(1, choice.PreDerefBag.Count(p2))
+        Dim role As PNMLRole = doc.ExistingRoleNamed("clerk")
+        Assert.Equal(2, role.Count)
+        Dim actors As New List(Of String)
+        For Each a As IPNMLActor In role.Actors
+            actors.Add(a.Name)
+        Next
+        Assert.Equal({"ann", "bob"}, actors.ToArray())
+        Assert.True(split.PossibleRoles.Contains(role))
+        Dim page As PNMLPage = doc.page.One
+        Dim pin As PNMLReferencePlace = page.net.refPlace.One
+        Assert.Same(p2, pin.Ref)
+        Assert.Equal(1, page.net.trans.One.PreDerefBag.Count(p2))
+    End Sub
+
+    <Fact>
+    Public Sub RepeatedArcsAreJoinedIntoOneWeightedArc()
+        Dim pnml As String = "<pnml><net id='n'><place id='p'/><transition id='t'/>" & _
+            "<arc id='a1' source='p' target='t'/><arc id='a2' source='p' target='t'/><arc id='a3' source='t' target='p'/></net></pnml>"
+        Dim doc As PNMLDocument = FromPnml(pnml)
+        Dim arc As PNMLTransPlaceArc = doc.arc.One
+        Assert.Equal(1, doc.arc.Count)
+        Assert.Equal("biflow", arc.FullType)
+        Assert.Equal(2, arc.NrTokensConsumed)
+        Assert.Equal(1, arc.NrTokensProduced)
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableInputIsReported()
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() FromPnml("this is no XML"))
+        Assert.Contains("cannot be loaded as an XML document", ex.Message)
+        Assert.Null(New XMLHandler(Nothing).ImportPNML(Path.Combine(Path.GetTempPath(), "no such file.pnml")))
+    End Sub
+
+    <Fact>
+    Public Sub TheLibraryExportsToFiles()
+        Dim dir As String = Folder()
+        Dim doc As PNMLDocument = richNet()
+        doc.FilePath = Path.Combine(dir, "net.pnml")
+        Dim handler As New XMLHandler(Nothing)
+        handler.ExportPNML(doc)
+        Dim back As PNMLDocument = handler.ImportPNML(doc.FilePath)
+        Assert.Equal(3, back.place.Count)
+
+        Dim p1 As PNMLPlace = Nothing, t As PNMLTransition = Nothing, p2 As PNMLPlace = Nothing
+        Chain(p1, t, p2)
+        Dim fsq As New PNML.Collections.PNMLFiringSequence()
+        fsq.Document.FilePath = Path.Combine(dir, "chain.pnml")
+        Dim f As New PNML.Collections.PNMLFiring(t, 1.5)
+        f.Subtract(p1, New PNMLTokenContent())
+        f.Add(p2, New PNMLTokenContent())
+        fsq.Add(f)
+        handler.ExportFSQ(fsq)
+        Dim written As String = File.ReadAllText(Path.Combine(dir, "chain.fsq"))
+        Assert.Contains("<firing role=""" & t.Id & """ time=""1.5"">", written)
+        Assert.Contains("<token place=""" & p1.Id & """ />", written)
+        Assert.Contains("<token place=""" & p2.Id & """ />", written)
+    End Sub
+
+    <Fact>
+    Public Sub Pnml2PnmlConvertsStandardInputAndFiles()
+        Dim pnml As String = ToPnml(richNet())
+        Dim dir As String = Folder("a.pnml", pnml, "bad.pnml", "not xml")
+        Dim fromStdin As Run = RunProgram("Pnml2Pnml.exe", "", dir, pnml)
+        Assert.Equal(3, FromPnml(fromStdin.Output.TrimStart(ChrW(&HFEFF))).place.Count)
+        Dim fromFiles As Run = RunProgram("Pnml2Pnml.exe", "bad.pnml a.pnml", dir)
+        Assert.Contains("Problems reading the input:", fromFiles.Errors)
+        Assert.Equal(fromStdin.Output, fromFiles.Output)
+        Dim again As Run = RunProgram("Pnml2Pnml.exe", "", dir, fromStdin.Output.TrimStart(ChrW(&HFEFF)))
+        Assert.Equal(fromStdin.Output, again.Output)
+    End Sub
+
+End Class
