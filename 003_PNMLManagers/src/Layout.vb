@@ -37,6 +37,35 @@ Namespace Global.PNMLModifiers
         End Function
 
         ''' <summary>
+        ''' Whether the centre of n, moved by shift, or the centre of m lies inside the other node.
+        ''' </summary>
+        Public Function Overlap(ByVal n As PNMLNode, ByVal m As PNMLNode, ByVal shift As Point) As Boolean
+            Dim w As Integer = Math.Max(n.Width, m.Width) \ 2, h As Integer = Math.Max(n.Height, m.Height) \ 2
+            Return Math.Abs(n.cX + shift.X - m.cX) < w AndAlso Math.Abs(n.cY + shift.Y - m.cY) < h
+        End Function
+
+        ''' <summary>
+        ''' The least shift down and right, grown on both axes at each step, after which none of
+        ''' the movers overlaps a fixed node.
+        ''' </summary>
+        Public Function Clearing(ByVal movers As ArrayList, ByVal fixed As ArrayList) As Point
+            Dim shift As Point = Point.Empty
+            Dim moved As Boolean = True
+            While moved
+                moved = False
+                For Each n As PNMLNode In movers
+                    For Each m As PNMLNode In fixed
+                        If Not Overlap(n, m, shift) Then Continue For
+                        Dim w As Integer = Math.Max(n.Width, m.Width) \ 2, h As Integer = Math.Max(n.Height, m.Height) \ 2
+                        shift = New Point(m.cX + w - n.cX, m.cY + h - n.cY)
+                        moved = True
+                    Next
+                Next
+            End While
+            Return shift
+        End Function
+
+        ''' <summary>
         ''' The selected arcs and the arcs between two selected nodes.
         ''' </summary>
         Public Function ArcsWithin(ByVal sel As IPNMLSelectionRO) As ArrayList
@@ -362,8 +391,8 @@ Namespace Global.PNMLModifiers
     End Class
 
     ''' <summary>
-    ''' Shifts the selected nodes down and right, one after the other, until no centre lies inside
-    ''' another selected node.
+    ''' Shifts the selected nodes down and right, one after the other, until no node's centre lies
+    ''' inside another selected node.
     ''' </summary>
     Public Class PNMLUnOverlapWithin
         Implements IPNMLModifier
@@ -372,16 +401,16 @@ Namespace Global.PNMLModifiers
             Dim nodes As ArrayList = NodesOf(sel)
             For Each n As PNMLNode In nodes
                 For Each m As PNMLNode In nodes
-                    If n IsNot m AndAlso Not n.ShiftDownRightRequiredToAvoidMoreThanHalfOverlapping(m).IsEmpty Then Return True
+                    If n IsNot m AndAlso Overlap(n, m, Point.Empty) Then Return True
                 Next
             Next
             Return False
         End Function
 
         Public Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
-            Dim placed As New PNMLNodes
+            Dim placed As New ArrayList
             For Each n As PNMLNode In NodesOf(sel)
-                Dim shift As Point = n.shiftFurtherDownRightRequiredToAvoidMoreThanHalfOverlapping(placed, Point.Empty)
+                Dim shift As Point = Clearing(New ArrayList({n}), placed)
                 n.Offset(shift.X, shift.Y)
                 placed.Add(n)
             Next
@@ -389,27 +418,18 @@ Namespace Global.PNMLModifiers
     End Class
 
     ''' <summary>
-    ''' Shifts the whole selection down and right until none of its node centres lies inside a node
-    ''' of the rest of the net.
+    ''' Shifts the whole selection down and right until no centre of one of its nodes lies inside
+    ''' a node of the rest of the net, or the other way round.
     ''' </summary>
     Public Class PNMLUnOverlapWithRest
         Implements IPNMLModifier
 
         Private Shared Function shift(ByVal sel As IPNMLSelectionRO) As Point
-            Dim rest As PNMLNodes = RestOf(sel)
-            Dim result As Point = Point.Empty
-            Dim changed As Boolean = True
-            While changed
-                changed = False
-                For Each n As PNMLNode In NodesOf(sel)
-                    Dim s As Point = n.shiftFurtherDownRightRequiredToAvoidMoreThanHalfOverlapping(rest, result)
-                    If s <> result Then
-                        result = s
-                        changed = True
-                    End If
-                Next
-            End While
-            Return result
+            Dim rest As New ArrayList
+            For Each n As PNMLNode In RestOf(sel)
+                rest.Add(n)
+            Next
+            Return Clearing(NodesOf(sel), rest)
         End Function
 
         Public Function Applies(ByVal sel As IPNMLSelectionRO) As Boolean Implements PNMLProperties.IPNMLProperty.Applies

@@ -40,9 +40,12 @@ Namespace Global.PNMLReductions
             Next
         End Sub
 
-        Public Function HasArc(ByVal t As PNMLTransition, ByVal p As PNMLRefOrPlace) As Boolean
+        ''' <summary>
+        ''' Whether t puts tokens into p.
+        ''' </summary>
+        Public Function Produces(ByVal t As PNMLTransition, ByVal p As PNMLRefOrPlace) As Boolean
             For Each a As PNMLTransPlaceArc In t.ConnectingArcs
-                If a.placeNode Is p Then Return True
+                If a.placeNode Is p AndAlso a.NrTokensProduced > 0 Then Return True
             Next
             Return False
         End Function
@@ -145,7 +148,7 @@ Namespace Global.PNMLReductions
                 Dim free As Boolean = True
                 For Each u As PNMLTransition In s.Preset
                     For Each r As PNMLRefOrPlace In t.Postset
-                        If HasArc(u, r) OrElse Not IsPlain(r) Then free = False
+                        If Produces(u, r) OrElse Not IsPlain(r) Then free = False
                     Next
                     If u Is t OrElse Not IsPlain(u) Then free = False
                 Next
