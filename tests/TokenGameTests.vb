@@ -1,0 +1,129 @@
+Imports System.IO
+Imports PNML
+Imports PNMLTokenGame
+
+Public Class TokenGameTests
+
+    Private Shared Function casedPlace(ByVal net As PNMLNet, ByVal x As Integer) As PNMLPlace
+        Return New PNMLPlace(False, True, New Point(x, 40), PNMLRefOrPlace.DefaultSize, net)
+    End Function
+
+    ''' <summary>
+    ''' An emitter (every time unit), a timed task of a role with two actors, an XOR choice and
+    ''' an XOR collector.
+    ''' </summary>
+    Private Shared Function orders() As PNMLDocument
+        Dim doc As New PNMLDocument()
+        Dim emit As PNMLTransition = Trans(doc, 0, 40, False, "emit")
+        emit.ProcessingTimeMean = 1
+        Dim inbox As PNMLPlace = casedPlace(doc, 60)
+        Dim task As PNMLTransition = Trans(doc, 120, 40, False, "check")
+        task.ProcessingTimeMean = 2
+        Dim role As New PNMLRole("clerk", doc, "")
+        role.AddActor("ann")
+        role.AddActor("bob")
+        task.AddRole(role)
+        Dim checkedPlace As PNMLPlace = casedPlace(doc, 180)
+        Dim choice As PNMLTransition = Trans(doc, 240, 40, True, "decide")
+        Dim ok As PNMLPlace = casedPlace(doc, 300), ko As PNMLPlace = casedPlace(doc, 300)
+        Dim collect As PNMLTransition = Trans(doc, 360, 40, True, "archive")
+        Arc(inbox, emit, False) : Arc(inbox, task, True) : Arc(checkedPlace, task, False) : Arc(checkedPlace, choice, True)
+        Arc(ok, choice, False) : Arc(ko, choice, False) : Arc(ok, collect, True) : Arc(ko, collect, True)
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub TheExamplePlaysSimulatesAndReports()
+        Dim dir As String = Folder("orders.pnml", ToPnml(orders()), "idle.pnml", ToPnml(New PNMLDocument()))
+        Dim run As Run = RunProgram("Example.exe", "orders.pnml 4", dir)
+        Assert.Contains("token game:", run.Output)
+        Assert.Contains("check starts, takes 2", run.Output)
+        Assert.Matches("completed cases: [4-9]", run.Output)
+        Assert.Contains("clerk" & vbTab, run.Output)
+        Assert.True(File.Exists(Path.Combine(dir, "orders.uml.png")))
+        Dim idle As Run = RunProgram("Example.exe", "idle.pnml", dir)
+        Assert.Contains("generated cases: 0, completed cases: 0, time: 0", idle.Output)
+    End Sub
+
+    <Fact>
+    Public Sub AndTakesFromEveryInputXorFromOne()
+        Dim doc As New PNMLDocument()
+        Dim i1 As PNMLPlace = Place(doc, 0, 0, 1), i2 As PNMLPlace = Place(doc, 0, 80)
+        Dim o1 As PNMLPlace = Place(doc, 200, 0), o2 As PNMLPlace = Place(doc, 200, 80)
+        Dim t As PNMLTransition = Trans(doc, 100, 40)
+        Arc(i1, t, True) : Arc(i2, t, True) : Arc(o1, t, False) : Arc(o2, t, False)
+        Dim game As New PNMLGame(doc.GameState)
+        Assert.False(game.CanConsume(t))
+        i2.Marking.Add(New PNMLTokenContent())
+        Assert.True(game.TryToConsumeAsAnd(t, Nothing))
+        game.ForceAllFinishedJobs()
+        Assert.Equal({0, 0, 1, 1}, {i1.Marking.Count, i2.Marking.Count, o1.Marking.Count, o2.Marking.Count})
+
+        t.IsXor = True
+        Dim choice As PNML.Collections.PNMLPlaceMarking = game.AnyXorConsumption(New PNMLTransition(True, Point.Empty, PNMLNode.DefaultSize, doc))
+        i1.Marking.Add(New PNMLTokenContent())
+        i2.Marking.Add(New PNMLTokenContent())
+        Assert.True(game.TryToConsumeAsXor(t, i2, 1, Nothing))
+        Assert.True(game.TryToProduce(t, o2))
+        Assert.Equal({1, 0, 1, 2}, {i1.Marking.Count, i2.Marking.Count, o1.Marking.Count, o2.Marking.Count})
+    End Sub
+
+    <Fact>
+    Public Sub TimedTransitionsProduceWhenTheirTimeComes()
+        Dim p1 As PNMLPlace = Nothing, t As PNMLTransition = Nothing, p2 As PNMLPlace = Nothing
+        Dim doc As PNMLDocument = Chain(p1, t, p2)
+        t.ProcessingTimeMean = 3
+        Dim game As New PNMLGame(doc.GameState)
+        Assert.True(game.TryToConsumeAsAnd(t, Nothing))
+        Assert.False(game.CanProduce)
+        Assert.Equal(0, p2.Marking.Count)
+        Assert.True(game.TryToAdvanceTime())
+        Assert.Equal(3.0, game.State.Now)
+        game.ForceAllFinishedJobs()
+        Assert.Equal(1, p2.Marking.Count)
+        Assert.False(game.CanAdvance)
+    End Sub
+
+    <Fact>
+    Public Sub SimulationRunsUntilItsStopCriterion()
+        Dim doc As PNMLDocument = orders()
+        Dim game As New PNMLGame(doc.GameState)
+        game.ResetRandomGeneratorToFixed()
+        Dim report As New PNMLGameReporter()
+        report.Monitor(game)
+        Dim generated As New PNMLNrGeneratedCasesReporter(game, Nothing)
+        Dim completed As New PNMLNrCompletedCasesReporter(game, Nothing)
+        Dim simulation As New PNMLSimulation(game, Nothing, Nothing, Function() completed.Count >= 3, Nothing)
+        Assert.True(simulation.CanStart)
+        simulation.StartIfPossible()
+        While simulation.IsRunning
+            Threading.Thread.Sleep(10)
+        End While
+        Assert.InRange(completed.Count, 3, 4)
+        Assert.False(simulation.CanStart)
+        Assert.True(generated.Count > completed.Count)
+        Dim cases As Data.DataTable = report.ToTable(False)
+        Assert.Equal(generated.Count, cases.Rows.Count)
+        Assert.Equal(completed.Count, cases.Select("[completed?] = 'yes'").Length)
+        Dim aggregated As Data.DataTable = report.AggregatedBySourceAndSink().ToTable(False)
+        Assert.Equal(1, aggregated.Select("completed = " & completed.Count).Length)
+        Assert.Equal(1, report.RolesToTable().Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub StateMachineSimulatorMovesOneToken()
+        Dim doc As New PNMLDocument()
+        Dim a As PNMLPlace = Place(doc, 0, 0, 1), b As PNMLPlace = Place(doc, 100, 100)
+        Dim t1 As PNMLTransition = Trans(doc, 100, 0), t2 As PNMLTransition = Trans(doc, 0, 100)
+        Arc(a, t1, True) : Arc(b, t1, False) : Arc(b, t2, True) : Arc(a, t2, False)
+        Dim game As New PNMLGame(doc.GameState)
+        Dim steps As Integer = 0
+        game.OnProduction(Sub(job, trans, time) steps += 1)
+        Dim machine As New PNMLStateMachineSimulator(game, Function() steps >= 5, Nothing)
+        machine.Run()
+        Assert.Equal(5, steps)
+        Assert.Equal(0, a.Marking.Count)
+        Assert.Equal(1, b.Marking.Count)
+    End Sub
+
+End Class
