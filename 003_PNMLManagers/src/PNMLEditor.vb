@@ -205,8 +205,8 @@ Public Class PNMLEditor : Inherits PNMLNetManager
         AddCommand("VAlign", New PNMLAlign(True))
         AddCommand("HDistr", New PNMLDistribute(False))
         AddCommand("VDistr", New PNMLDistribute(True))
-        ' The step length is twice the default node height plus width. A 30 by 20 default gives
-        ' 100.
+        ' The step length is twice the default node height plus width. The 32 by 32 default gives
+        ' 128.
         AddCommand("springstep", New PNMLSpringStep(2 * (PNMLNode.DefaultSize.Height + PNMLNode.DefaultSize.Width), 0.2F))
         AddCommand("select all", New PNMLSelectAll())
         AddCommand("clear selection", New PNMLClearSelection())
