@@ -240,8 +240,8 @@ Namespace Global.PNMLModifiers
     Public Class PNMLTestedOnPrimaryModifier
         Implements IPNMLModifier
 
-        Private _inner As IPNMLModifier
-        Private _primary As PNMLNetElementProvider
+        Protected _inner As IPNMLModifier
+        Protected _primary As PNMLNetElementProvider
 
         Public Sub New(ByVal inner As IPNMLModifier, ByVal primary As PNMLNetElementProvider)
             _inner = inner
@@ -253,7 +253,7 @@ Namespace Global.PNMLModifiers
             Return p IsNot Nothing AndAlso _inner.Applies(New PNMLSelection(p))
         End Function
 
-        Public Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
+        Public Overridable Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
             _inner.Apply(sel)
         End Sub
     End Class
@@ -262,22 +262,13 @@ Namespace Global.PNMLModifiers
     ''' Runs a command on the primary element alone.
     ''' </summary>
     Public Class PNMLOnPrimaryModifier
-        Implements IPNMLModifier
-
-        Private _inner As IPNMLModifier
-        Private _primary As PNMLNetElementProvider
+        Inherits PNMLTestedOnPrimaryModifier
 
         Public Sub New(ByVal inner As IPNMLModifier, ByVal primary As PNMLNetElementProvider)
-            _inner = inner
-            _primary = primary
+            MyBase.New(inner, primary)
         End Sub
 
-        Public Function Applies(ByVal sel As IPNMLSelectionRO) As Boolean Implements PNMLProperties.IPNMLProperty.Applies
-            Dim p As PNMLNetElement = _primary()
-            Return p IsNot Nothing AndAlso _inner.Applies(New PNMLSelection(p))
-        End Function
-
-        Public Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
+        Public Overrides Sub Apply(ByVal sel As IPNMLSelection)
             _inner.Apply(New PNMLSelection(_primary()))
         End Sub
     End Class

@@ -181,37 +181,23 @@ Namespace Global.wellformedfreechoice
 
     ''' <summary>
     ''' A selected place whose row of the incidence matrix is a non-negative combination of the
-    ''' other places' rows goes.
+    ''' other places' rows goes; with columns, the same for transitions.
     ''' </summary>
-    Friend Class LinearlyDependentPlace
+    Friend Class LinearlyDependentNode
         Inherits PNMLReductionRule
 
-        Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
-            Dim inc As New Incidence(sel.Net)
-            For i As Integer = 0 To inc.Places.Count - 1
-                Dim p As PNMLPlace = DirectCast(inc.Places(i), PNMLPlace)
-                If sel.Contains(p) AndAlso Not Keep.Contains(p) AndAlso inc.Dependent(i, True) Then Return New PNMLNode() {p}
-            Next
-            Return Nothing
-        End Function
+        Private _rows As Boolean
 
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
+        Public Sub New(ByVal rows As Boolean)
+            _rows = rows
         End Sub
-    End Class
-
-    ''' <summary>
-    ''' A selected transition whose column of the incidence matrix is a non-negative combination of
-    ''' the other transitions' columns goes.
-    ''' </summary>
-    Friend Class LinearlyDependentTransition
-        Inherits PNMLReductionRule
 
         Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
             Dim inc As New Incidence(sel.Net)
-            For j As Integer = 0 To inc.Transitions.Count - 1
-                Dim t As PNMLTransition = DirectCast(inc.Transitions(j), PNMLTransition)
-                If sel.Contains(t) AndAlso inc.Dependent(j, False) Then Return New PNMLNode() {t}
+            Dim nodes As ArrayList = If(_rows, inc.Places, inc.Transitions)
+            For k As Integer = 0 To nodes.Count - 1
+                Dim n As PNMLNode = DirectCast(nodes(k), PNMLNode)
+                If sel.Contains(n) AndAlso Not Keep.Contains(n) AndAlso inc.Dependent(k, _rows) Then Return New PNMLNode() {n}
             Next
             Return Nothing
         End Function
@@ -230,13 +216,14 @@ Namespace Global.wellformedfreechoice
         Inherits PNMLRuleSet
 
         Public Sub New()
-            MyBase.New(New PNMLAbstractionRule(), New LinearlyDependentPlace(), New LinearlyDependentTransition())
+            MyBase.New(New PNMLAbstractionRule(), New LinearlyDependentNode(True), New LinearlyDependentNode(False))
         End Sub
 
         ''' <summary>
         ''' Every arc from a place p to a transition t has p• = {t} or •t = {p}.
         ''' </summary>
-        Private Shared Function isFreeChoice(ByVal net As PNMLNet) As Boolean
+        Protected Overrides Function Holds(ByVal sel As IPNMLSelectionRO) As Boolean
+            Dim net As PNMLNet = sel.Net
             If Not Incidence.Fits(net) Then Return False
             For Each t As PNMLTransition In net.trans
                 For Each p As PNMLRefOrPlace In t.Preset
@@ -246,14 +233,6 @@ Namespace Global.wellformedfreechoice
             Return True
         End Function
 
-        Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
-            If Not isFreeChoice(sel.Net) Then Return Nothing
-            Return MyBase.Match(sel)
-        End Function
-
-        Friend Overrides Function ApplyOnce(ByVal sel As IPNMLSelectionRO) As Boolean
-            Return isFreeChoice(sel.Net) AndAlso MyBase.ApplyOnce(sel)
-        End Function
     End Class
 
 End Namespace

@@ -31,13 +31,7 @@ Namespace Global.PNMLReductions
         ''' Joins transition t and place p by an arc of the given type, added to any arc between them.
         ''' </summary>
         Public Sub Join(ByVal t As PNMLTransition, ByVal p As PNMLRefOrPlace, ByVal arcType As String)
-            Dim arc As New PNMLTransPlaceArc(arcType, t, p)
-            For Each other As PNMLTransPlaceArc In p.ConnectingArcs.Clone()
-                If arc.CanCombineWith(other) Then
-                    arc.CombineWith(other)
-                    Exit For
-                End If
-            Next
+            Combined(New PNMLTransPlaceArc(arcType, t, p))
         End Sub
 
         ''' <summary>
@@ -113,7 +107,15 @@ Namespace Global.PNMLReductions
             Next
         End Sub
 
+        ''' <summary>
+        ''' Whether the rules may run on the selection's net at all.
+        ''' </summary>
+        Protected Overridable Function Holds(ByVal sel As IPNMLSelectionRO) As Boolean
+            Return True
+        End Function
+
         Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
+            If Not Holds(sel) Then Return Nothing
             For Each r As PNMLReductionRule In _rules
                 If r.Applies(sel) Then Return New PNMLNode() {}
             Next
@@ -124,6 +126,7 @@ Namespace Global.PNMLReductions
         End Sub
 
         Friend Overrides Function ApplyOnce(ByVal sel As IPNMLSelectionRO) As Boolean
+            If Not Holds(sel) Then Return False
             For Each r As PNMLReductionRule In _rules
                 If r.ApplyOnce(sel) Then Return True
             Next
@@ -417,7 +420,7 @@ Namespace Global.PNMLWorkflow
         ''' <summary>
         ''' Keeps the source and the sink of the selection's net; False when it has not one of each.
         ''' </summary>
-        Private Function keepEnds(ByVal sel As IPNMLSelectionRO) As Boolean
+        Protected Overrides Function Holds(ByVal sel As IPNMLSelectionRO) As Boolean
             Dim sources As New ArrayList, sinks As New ArrayList
             For Each p As PNMLPlace In sel.Net.place
                 If p.Preset.IsEmpty Then sources.Add(p)
@@ -429,14 +432,6 @@ Namespace Global.PNMLWorkflow
             Return True
         End Function
 
-        Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
-            If Not keepEnds(sel) Then Return Nothing
-            Return MyBase.Match(sel)
-        End Function
-
-        Friend Overrides Function ApplyOnce(ByVal sel As IPNMLSelectionRO) As Boolean
-            Return keepEnds(sel) AndAlso MyBase.ApplyOnce(sel)
-        End Function
 
         Public Overrides Sub Apply(ByVal sel As IPNMLSelection)
             ApplyOnce(sel)

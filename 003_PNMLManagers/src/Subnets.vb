@@ -17,7 +17,14 @@ Namespace Global.PNMLModifiers
             arc.SetNrTokensProduced(a.NrTokensProduced)
             arc.SupportPoints = a.SupportPoints.Clone()
             arc.SupportPoints.Offset(shift.X, shift.Y)
-            For Each other As PNMLTransPlaceArc In p.ConnectingArcs.Clone()
+            Return Combined(arc)
+        End Function
+
+        ''' <summary>
+        ''' A new arc, joined with an arc that already lies between its transition and its place.
+        ''' </summary>
+        Public Function Combined(ByVal arc As PNMLTransPlaceArc) As PNMLTransPlaceArc
+            For Each other As PNMLTransPlaceArc In arc.placeNode.ConnectingArcs.Clone()
                 If arc.CanCombineWith(other) Then
                     arc.CombineWith(other)
                     Exit For
