@@ -66,6 +66,23 @@ Public Class PnmlIOTests
     End Sub
 
     <Fact>
+    Public Sub TheSchemaAcceptsWhatTheExporterWrites()
+        Dim settings As New Xml.XmlReaderSettings()
+        settings.ValidationType = Xml.ValidationType.Schema
+        settings.Schemas.Add("", PNMLUtilities.Installation.FullPathToFile("XMLSchema\Yasper_EPNML_1_1_4.xsd"))
+        Dim problems As New List(Of String)
+        AddHandler settings.ValidationEventHandler, Sub(s, e) problems.Add(e.Message)
+        Dim rdr As Xml.XmlReader = Xml.XmlReader.Create(New StringReader(ToPnml(richNet())), settings)
+        While rdr.Read()
+        End While
+        Assert.Empty(problems)
+        rdr = Xml.XmlReader.Create(New StringReader("<pnml><net id='n'><stray/></net></pnml>"), settings)
+        While rdr.Read()
+        End While
+        Assert.NotEmpty(problems)
+    End Sub
+
+    <Fact>
     Public Sub RepeatedArcsAreJoinedIntoOneWeightedArc()
         Dim pnml As String = "<pnml><net id='n'><place id='p'/><transition id='t'/>" & _
             "<arc id='a1' source='p' target='t'/><arc id='a2' source='p' target='t'/><arc id='a3' source='t' target='p'/></net></pnml>"
