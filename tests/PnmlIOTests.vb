@@ -98,6 +98,8 @@ Public Class PnmlIOTests
     Public Sub UnreadableInputIsReported()
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() FromPnml("this is no XML"))
         Assert.Contains("cannot be loaded as an XML document", ex.Message)
+        ex = Assert.ThrowsAny(Of Exception)(Function() FromPnml("<pnml xmlns='urn:other'><net id='n'/></pnml>"))
+        Assert.Contains("holds no net", ex.Message)
         Assert.Null(New XMLHandler(Nothing).ImportPNML(Path.Combine(Path.GetTempPath(), "no such file.pnml")))
     End Sub
 

@@ -15,7 +15,11 @@ Namespace PNMLIO
         Public Shared Function Import(ByVal rdr As XmlTextReader, ByVal filter As PNMLUtilities.IXMLFilter) As PNML.PNMLDocument
             Dim log As New PNMLUtilities.ErrorLogger("reading PNML")
             Dim doc As PNML.PNMLDocument = New PNML.XMLHandler(log).ImportPNML(rdr, filter)
-            If doc Is Nothing Then Throw New Exception(log.ToString())
+            If doc Is Nothing Then
+                ' The import finds no net outside /pnml/net without logging why.
+                If log.Count = 0 Then log.Log("the input holds no net in PNML without a namespace")
+                Throw New Exception(log.ToString())
+            End If
             Return doc
         End Function
 
