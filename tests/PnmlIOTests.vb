@@ -136,11 +136,9 @@ Public Class PnmlIOTests
         Assert.Equal(3, FromPnml(fromStdin.Output.TrimStart(ChrW(&HFEFF))).place.Count)
         Dim fromFiles As Run = RunProgram("Pnml2Pnml.exe", "bad.pnml a.pnml", dir)
         Assert.Contains("Problems reading the input:", fromFiles.Errors)
-        ' The writer numbers arcs anew on each run.
-        Dim arcIds As New Text.RegularExpressions.Regex("<arc id=""[^""]*""")
-        Assert.Equal(arcIds.Replace(fromStdin.Output, ""), arcIds.Replace(fromFiles.Output, ""))
+        Assert.Equal(fromStdin.Output, fromFiles.Output)
         Dim again As Run = RunProgram("Pnml2Pnml.exe", "", dir, fromStdin.Output.TrimStart(ChrW(&HFEFF)))
-        Assert.Equal(arcIds.Replace(fromStdin.Output, ""), arcIds.Replace(again.Output, ""))
+        Assert.Equal(fromStdin.Output, again.Output)
     End Sub
 
 End Class

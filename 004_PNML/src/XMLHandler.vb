@@ -1159,7 +1159,8 @@ Public Class XMLHandler
             _xmlTextWriter.WriteStartElement("arc")
             Dim newId As String = "a" & arcIdGenerator.nextId.ToString()
             ' make sure that this ID is not taken by any net or place or page
-            While Not arc.document.NetElementByID(newId) Is Nothing OrElse Not arc.document.NetByID(newId) Is Nothing
+            ' (the arcs read in are written anew, so their ids are free)
+            While (Not arc.document.NetElementByID(newId) Is Nothing AndAlso Not TypeOf arc.document.NetElementByID(newId) Is PNMLArc) OrElse Not arc.document.NetByID(newId) Is Nothing
                 newId = "a" & arcIdGenerator.nextId.ToString()
             End While
             _xmlTextWriter.WriteAttributeString("id", newId)
