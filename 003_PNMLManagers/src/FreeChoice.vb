@@ -201,10 +201,6 @@ Namespace Global.wellformedfreechoice
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     ''' <summary>

@@ -61,7 +61,13 @@ Namespace Global.PNMLReductions
         ''' The nodes of one place where the rule holds, or Nothing.
         ''' </summary>
         Protected MustOverride Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
-        Protected MustOverride Sub Reduce(ByVal m As PNMLNode())
+
+        ''' <summary>
+        ''' Removes the first node of the match, which is all most rules do.
+        ''' </summary>
+        Protected Overridable Sub Reduce(ByVal m As PNMLNode())
+            m(0).Delete()
+        End Sub
 
         Protected Function Removable(ByVal sel As IPNMLSelectionRO, ByVal n As PNMLNode) As Boolean
             Return sel.Contains(n) AndAlso IsPlain(n) AndAlso Not Keep.Contains(n)
@@ -121,9 +127,6 @@ Namespace Global.PNMLReductions
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-        End Sub
 
         Friend Overrides Function ApplyOnce(ByVal sel As IPNMLSelectionRO) As Boolean
             If Not Holds(sel) Then Return False
@@ -256,10 +259,6 @@ Namespace Global.PNMLReductions.Murata
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     ''' <summary>
@@ -282,10 +281,6 @@ Namespace Global.PNMLReductions.Murata
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     ''' <summary>
@@ -300,10 +295,6 @@ Namespace Global.PNMLReductions.Murata
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     ''' <summary>
@@ -319,10 +310,6 @@ Namespace Global.PNMLReductions.Murata
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     ''' <summary>
@@ -365,10 +352,6 @@ Namespace Global.PNMLReductions.Berthelot
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     ''' <summary>
@@ -387,10 +370,6 @@ Namespace Global.PNMLReductions.Berthelot
             Next
             Return Nothing
         End Function
-
-        Protected Overrides Sub Reduce(ByVal m As PNMLNode())
-            m(0).Delete()
-        End Sub
     End Class
 
     Public Class BerthelotRules
