@@ -21,6 +21,7 @@ Public Class PnmlIOTests
         Arc(p2, t2, True)
         Arc(p1, t2, False)
         Dim storeArc As New PNMLTransPlaceArc("CR", t1, store)
+        Dim plainStoreArc As New PNMLTransPlaceArc("", t2, store)
         Dim role As New PNMLRole("clerk", doc, "")
         role.AddActor("ann")
         role.AddActor("bob")
@@ -43,6 +44,7 @@ Public Class PnmlIOTests
         Next
         Assert.Equal(3, start.Marking.Count)
         Assert.NotNull(store)
+        Assert.Equal(6, doc.arc.Count)
         Dim split As PNMLTransition = Nothing, choice As PNMLTransition = Nothing
         For Each t As PNMLTransition In doc.trans
             If t.IsXor Then choice = t Else split = t
@@ -121,11 +123,31 @@ Public Class PnmlIOTests
         f.Subtract(p1, New PNMLTokenContent())
         f.Add(p2, New PNMLTokenContent())
         fsq.Add(f)
+        Dim later As New PNML.Collections.PNMLFiring(t, 3)
+        later.Add(p1, New PNMLTokenContent())
+        fsq.Add(later)
+        Dim count As Integer = 0
+        For Each firing As PNML.Collections.PNMLFiring In fsq
+            count += 1
+        Next
+        Assert.Equal(2, count)
+        ' Every gain is added, also in a place that lost nothing.
+        Dim m As New PNML.Collections.PNMLPlaceMarking()
+        m(p1).Add(New PNMLTokenContent())
+        fsq.Apply(m)
+        Assert.Equal(New Integer() {1, 1}, New Integer() {m(p1).Count, m(p2).Count})
         handler.ExportFSQ(fsq)
         Dim written As String = File.ReadAllText(Path.Combine(dir, "chain.fsq"))
         Assert.Contains("<firing role=""" & t.Id & """ time=""1.5"">", written)
+        Assert.Contains("<firing role=""" & t.Id & """ time=""3"">", written)
         Assert.Contains("<token place=""" & p1.Id & """ />", written)
         Assert.Contains("<token place=""" & p2.Id & """ />", written)
+
+        ' A folder that does not exist: the handler logs the problem and writes nothing.
+        Dim logger As New PNMLUtilities.ErrorLogger("export")
+        doc.FilePath = Path.Combine(dir, "missing", "net.pnml")
+        Call New XMLHandler(logger).ExportPNML(doc)
+        Assert.Contains("Cannot write to file", logger.ToString())
     End Sub
 
     <Fact>

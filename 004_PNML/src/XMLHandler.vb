@@ -98,8 +98,9 @@ Public Class XMLHandler
     End Property
 
     Public Sub ExportPNML(ByVal doc As PNMLDocument)
-        Dim visitor As New visitCreateEPNMLFile(xmlWriterToFile(doc.FilePath))
-        If Not visitor Is Nothing Then
+        Dim writer As XmlTextWriter = xmlWriterToFile(doc.FilePath)
+        If Not writer Is Nothing Then
+            Dim visitor As New visitCreateEPNMLFile(writer)
             visitor.visitDocument(doc)
         End If
     End Sub
@@ -110,8 +111,9 @@ Public Class XMLHandler
     End Sub
 
     Public Sub ExportFSQ(ByVal fsq As PNML.Collections.PNMLFiringSequence)
-        Dim visitor As New visitCreateEPNMLFile(xmlWriterToFile(Path.ChangeExtension(fsq.document.FilePath, ".fsq")))
-        If Not visitor Is Nothing Then
+        Dim writer As XmlTextWriter = xmlWriterToFile(Path.ChangeExtension(fsq.document.FilePath, ".fsq"))
+        If Not writer Is Nothing Then
+            Dim visitor As New visitCreateEPNMLFile(writer)
             visitor.visitFiringSequence(fsq)
         End If
     End Sub
@@ -670,7 +672,8 @@ Public Class XMLHandler
         End If
 
         Try
-            If "" = fullArcType Then
+            ' An arc to a store without aspect letters keeps the empty type.
+            If "" = fullArcType AndAlso Not p.MyPlace.IsStore Then
                 If arcSource = p.id Then
                     fullArcType = "inflow"
                 Else

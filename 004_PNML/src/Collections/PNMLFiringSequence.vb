@@ -66,8 +66,8 @@ Namespace PNML.Collections
         End Property
 
         ''' <summary>
-        ''' Steps through the places in the loss marking. For each place, the lost bag is removed
-        ''' before the gained bag is added.
+        ''' Removes the lost bag of each place in the loss marking, then adds the gained bag of
+        ''' each place in the gain marking.
         ''' </summary>
         Public Sub Apply(ByVal m As PNMLPlaceMarking)
             Dim place As PNMLPlace
@@ -76,6 +76,10 @@ Namespace PNML.Collections
             Do While iter.MoveNext
                 place = iter.Current
                 m(place).RemoveBag(_loss(place))
+            Loop
+            iter = _gain.GetEnumerator
+            Do While iter.MoveNext
+                place = iter.Current
                 m(place).AddBag(_gain(place))
             Loop
 
@@ -193,7 +197,8 @@ Namespace PNML.Collections
                 End If
                 If untimedFiringEnumerator.MoveNext Then Return True
                 untimedFiringEnumerator = Nothing
-                Return untimedCollectionEnumerator.MoveNext
+                ' The next group, if any, is entered and moved onto its first firing.
+                Return untimedCollectionEnumerator.MoveNext AndAlso MoveNext()
 
             End Function
 
