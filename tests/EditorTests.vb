@@ -29,10 +29,12 @@ Public Class EditorTests
         Assert.True(sel.Contains(t) AndAlso sel.Contains(doc.arc.One))
         editor.Apply("clear selection", sel)
         Assert.True(sel.IsEmpty)
-        editor.Apply("delete", New PNMLSelection(t))
-        Assert.Equal("P2 T0 A0 M1", shape(doc))
+        sel.Add(t)
+        sel.Add(p2)
+        editor.Apply("delete", sel)
+        Assert.True(sel.IsEmpty)
         editor.Apply("no such command", doc.ContentAsSelection)
-        Assert.Equal("P2 T0 A0 M1", shape(doc))
+        Assert.Equal("P1 T0 A0 M1", shape(doc))
     End Sub
 
     <Fact>
@@ -129,6 +131,12 @@ Public Class EditorTests
         supportPoint = 1
         ed.Apply("delete point", doc.ContentAsSelection)
         Assert.Equal(0, arc.SupportPoints.Count)
+        ' A place joins a primary transition by an inflow arc: a new one beside the outflow arc,
+        ' none where one exists.
+        primary = t1
+        ed.Apply("connect here", New PNMLSelection(target))
+        Assert.Equal(1, t1.Preset.Count)
+        Assert.False(ed("connect here", New PNMLSelection(target)))
     End Sub
 
     <Fact>

@@ -45,11 +45,12 @@ Namespace Global.PNMLModifiers
         End Function
 
         Public Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
-            For Each e As PNMLNetElement In Snapshot(sel)
+            Dim elements As ArrayList = Snapshot(sel)
+            For Each e As PNMLNetElement In elements
                 If Not e.Deleted Then e.Delete()
             Next
-            For Each e As PNMLNetElement In sel.Clone()
-                If e.Deleted Then sel.Remove(e)
+            For Each e As PNMLNetElement In elements
+                sel.Remove(e)
             Next
         End Sub
     End Class
@@ -293,7 +294,7 @@ Namespace Global.PNMLModifiers
         End Function
 
         Private Shared Function canConnect(ByVal n As PNMLNode, ByVal tgt As PNMLNode) As Boolean
-            If TypeOf n Is PNMLRefOrPlace Then Return Connecting.CanConnect(DirectCast(n, PNMLRefOrPlace), tgt, PNMLTransPlaceArc.OppositeFullType(arcType(tgt)))
+            If TypeOf n Is PNMLRefOrPlace Then Return Connecting.CanConnect(DirectCast(n, PNMLRefOrPlace), tgt, arcType(tgt))
             If TypeOf tgt Is PNMLRefOrPlace Then Return Connecting.CanConnect(DirectCast(tgt, PNMLRefOrPlace), n, arcType(tgt))
             Return TypeOf n Is PNMLProcess
         End Function
