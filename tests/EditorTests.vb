@@ -239,10 +239,15 @@ Public Class EditorTests
         Dim x As PNMLTransition = Trans(doc, 100, 50, True)
         Arc(i1, x, True) : Arc(i2, x, True, 2) : Arc(o1, x, False) : Arc(o2, x, False)
         Dim copy As PNMLDocument = DirectCast(doc.Clone(), PNMLDocument)
+        Dim clerk As New PNMLRole("clerk", doc, "")
+        x.AddRole(clerk)
+        x.ProcessingCostFixed = 4
         apply("unfold xor", doc)
         Assert.Equal("P4 T4 A8 M0", shape(doc))
         For Each t As PNMLTransition In doc.trans
             Assert.False(t.IsXor)
+            Assert.True(t.PossibleRoles.Contains(clerk))
+            Assert.Equal(4.0, t.ProcessingCostFixed)
             Assert.Equal(1, t.Preset.Count)
             Assert.Equal(1, t.Postset.Count)
         Next
@@ -252,6 +257,37 @@ Public Class EditorTests
         Assert.True(copy.trans.IsEmpty)
         Assert.Equal(1, copy.page.Count)
         Assert.Equal("P1 T4 A8 M0", shape(copy.page.One.net))
+    End Sub
+
+    ''' <summary>
+    ''' An XOR transition takes from one input place and puts into one output place: the rules
+    ''' keep that, or leave the net alone.
+    ''' </summary>
+    <Fact>
+    Public Sub RulesKeepWhatXorTransitionsDo()
+        ' XOR t1 puts into p1 or pq; AND t2 takes from p1 and puts into p2 and p3.
+        Dim doc As New PNMLDocument()
+        Dim p0 As PNMLPlace = Place(doc, 0, 0, 1), p1 As PNMLPlace = Place(doc, 100, 0), pq As PNMLPlace = Place(doc, 100, 80)
+        Dim t1 As PNMLTransition = Trans(doc, 50, 0, True), t2 As PNMLTransition = Trans(doc, 150, 0)
+        Arc(p0, t1, True) : Arc(p1, t1, False) : Arc(pq, t1, False)
+        Arc(p1, t2, True) : Arc(Place(doc, 200, 0), t2, False) : Arc(Place(doc, 200, 80), t2, False)
+        Assert.False(editor("fusion of series transitions", doc.ContentAsSelection))
+        Assert.False(editor("well formed free choice reduction", doc.ContentAsSelection))
+        ' An XOR transition that moves a token between two places is no identity.
+        doc = New PNMLDocument()
+        Dim x As PNMLTransition = Trans(doc, 50, 0, True)
+        For Each p As PNMLPlace In {Place(doc, 0, 0, 1), Place(doc, 100, 0)}
+            Arc(p, x, True) : Arc(p, x, False)
+        Next
+        Assert.False(editor("identity transitions", doc.ContentAsSelection))
+        ' Expanding an XOR transition leaves the choice of output to an XOR transition.
+        doc = New PNMLDocument()
+        x = Trans(doc, 50, 0, True)
+        Arc(Place(doc, 0, 0, 1), x, True) : Arc(Place(doc, 100, 0), x, False) : Arc(Place(doc, 100, 80), x, False)
+        editor.Apply("transition expansion", New PNMLSelection(x))
+        Dim chooser As PNMLTransition = x.Postset.One.Postset.One
+        Assert.True(chooser.IsXor)
+        Assert.Equal(2, chooser.Postset.Count)
     End Sub
 
     ''' <summary>

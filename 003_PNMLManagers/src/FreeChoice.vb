@@ -144,10 +144,10 @@ Namespace Global.wellformedfreechoice
         End Sub
 
         ''' <summary>
-        ''' True for a net of plain places and transitions with channel arcs, and no pages.
+        ''' True for a net of plain places and AND transitions with channel arcs, and no pages.
         ''' </summary>
         Public Shared Function Fits(ByVal net As PNMLNet) As Boolean
-            If Not net.page.IsEmpty OrElse Not net.refPlace.IsEmpty Then Return False
+            If Not net.page.IsEmpty OrElse Not net.refPlace.IsEmpty OrElse AnyXor(net.trans) Then Return False
             For Each p As PNMLPlace In net.place
                 If p.IsStore Then Return False
             Next

@@ -9,7 +9,7 @@ Namespace Global.PNMLReductions
     ''' </summary>
     Friend Module NetRules
         ''' <summary>
-        ''' A node the rules may change: a transition, or a place that is no store and has no
+        ''' A node the rules may change: an AND transition, or a place that is no store and has no
         ''' reference places, whose arcs are inflow, outflow or biflow arcs of weight 1.
         ''' </summary>
         Public Function IsPlain(ByVal n As PNMLNode) As Boolean
@@ -17,7 +17,7 @@ Namespace Global.PNMLReductions
             If TypeOf n Is PNMLPlace Then
                 Dim p As PNMLPlace = DirectCast(n, PNMLPlace)
                 If p.IsStore OrElse Not p.ReferringRefs.IsEmpty OrElse Not p.ConnectingVirtualArcs.IsEmpty Then Return False
-            ElseIf Not TypeOf n Is PNMLTransition Then
+            ElseIf Not TypeOf n Is PNMLTransition OrElse DirectCast(n, PNMLTransition).IsXor Then
                 Return False
             End If
             For Each a As PNMLTransPlaceArc In n.ConnectingArcs
@@ -33,6 +33,17 @@ Namespace Global.PNMLReductions
         Public Sub Join(ByVal t As PNMLTransition, ByVal p As PNMLRefOrPlace, ByVal arcType As String)
             Combined(New PNMLTransPlaceArc(arcType, t, p))
         End Sub
+
+        ''' <summary>
+        ''' Whether one of the transitions is an XOR transition, which takes from one input place
+        ''' and puts into one output place.
+        ''' </summary>
+        Public Function AnyXor(ByVal transitions As IPNMLTransitionEnumerable) As Boolean
+            For Each t As PNMLTransition In transitions
+                If t.IsXor Then Return True
+            Next
+            Return False
+        End Function
 
         ''' <summary>
         ''' Whether t puts tokens into p.
@@ -191,7 +202,7 @@ Namespace Global.PNMLReductions.Murata
             For Each t As PNMLTransition In sel.Transitions
                 If Not Removable(sel, t) OrElse t.Preset.Count <> 1 OrElse t.Postset.Count <> 1 Then Continue For
                 Dim p1 As PNMLRefOrPlace = t.Preset.One, p2 As PNMLRefOrPlace = t.Postset.One
-                If p1 Is p2 OrElse Not Removable(sel, p1) OrElse Not IsPlain(p2) OrElse p1.Postset.Count <> 1 Then Continue For
+                If p1 Is p2 OrElse Not Removable(sel, p1) OrElse Not IsPlain(p2) OrElse p1.Postset.Count <> 1 OrElse AnyXor(p1.Preset) Then Continue For
                 Return New PNMLNode() {t, p1, p2}
             Next
             Return Nothing
@@ -244,7 +255,7 @@ Namespace Global.PNMLReductions.Murata
         Inherits PNMLReductionRule
 
         Private Shared Function alone(ByVal p As PNMLPlace) As Boolean
-            Return p.Preset.Count = 1 AndAlso p.Postset.Count = 1
+            Return p.Preset.Count = 1 AndAlso p.Postset.Count = 1 AndAlso Not AnyXor(p.Preset) AndAlso Not AnyXor(p.Postset)
         End Function
 
         Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
@@ -291,7 +302,7 @@ Namespace Global.PNMLReductions.Murata
 
         Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
             For Each p As PNMLPlace In sel.Places
-                If Removable(sel, p) AndAlso p.Marking.Count > 0 AndAlso p.CapacityFor IsNot Nothing Then Return New PNMLNode() {p}
+                If Removable(sel, p) AndAlso p.Marking.Count > 0 AndAlso p.CapacityFor IsNot Nothing AndAlso Not AnyXor(p.Preset) Then Return New PNMLNode() {p}
             Next
             Return Nothing
         End Function
@@ -341,14 +352,14 @@ Namespace Global.PNMLReductions.Berthelot
     End Module
 
     ''' <summary>
-    ''' A transition with inputs that puts back exactly the tokens it takes: it goes.
+    ''' An AND transition with inputs that puts back exactly the tokens it takes: it goes.
     ''' </summary>
     Public Class IdentityTransition
         Inherits PNMLReductionRule
 
         Protected Overrides Function Match(ByVal sel As IPNMLSelectionRO) As PNMLNode()
             For Each t As PNMLTransition In sel.Transitions
-                If OnlyChannels(t) AndAlso Not t.Preset.IsEmpty AndAlso t.PreRefBag.Equals(t.PostRefBag) Then Return New PNMLNode() {t}
+                If OnlyChannels(t) AndAlso Not t.IsXor AndAlso Not t.Preset.IsEmpty AndAlso t.PreRefBag.Equals(t.PostRefBag) Then Return New PNMLNode() {t}
             Next
             Return Nothing
         End Function

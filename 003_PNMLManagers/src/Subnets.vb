@@ -195,7 +195,8 @@ Namespace Global.PNMLModifiers
 
     ''' <summary>
     ''' Replaces each selected XOR transition by one AND transition for each pair of an input and an
-    ''' output place, with the arcs' weights; the other arcs go to every new transition.
+    ''' output place, with the arcs' weights; the other arcs go to every new transition. Each new
+    ''' transition carries the XOR transition's name, texts, roles, processing time and costs.
     ''' </summary>
     Public Class PNMLXor2And
         Implements IPNMLModifier
@@ -233,9 +234,13 @@ Namespace Global.PNMLModifiers
                     If i Is Nothing AndAlso o Is Nothing Then Continue For
                     Dim offset As Integer = CInt((2 * k - (n - 1)) * PNMLNode.DefaultSize.Height)
                     Dim nt As New PNMLTransition(False, New Point(t.cX, t.cY + offset), t.Dimension, t.Container)
-                    nt.Name = t.Name
+                    nt.Name = t.Name : nt.Description = t.Description : nt.Transformation = t.Transformation
                     nt.ProcessingTimeMean = t.ProcessingTimeMean
                     nt.ProcessingTimeDeviation = t.ProcessingTimeDeviation
+                    nt.ProcessingCostFixed = t.ProcessingCostFixed : nt.ProcessingCostPerTimeUnit = t.ProcessingCostPerTimeUnit
+                    For Each role As PNMLRole In t.PossibleRoles
+                        nt.AddRole(role)
+                    Next
                     If i IsNot Nothing Then
                         Dim arc As New PNMLTransPlaceArc("inflow", nt, i.placeNode)
                         arc.SetNrTokensConsumed(i.NrTokensConsumed)

@@ -75,18 +75,27 @@ Namespace Global.PNMLSynthesis.Murata
     End Class
 
     ''' <summary>
-    ''' Adds to each selected transition a new marked place that it takes a token from and puts it
-    ''' back in.
+    ''' Adds to each selected AND transition a new marked place that it takes a token from and puts
+    ''' it back in. An XOR transition would take from one input place and put into one output
+    ''' place, so the loop would change what it does.
     ''' </summary>
     Public Class PNMLPlaceLoopAddition
         Implements IPNMLModifier
 
+        Private Shared Function transitions(ByVal sel As IPNMLSelectionRO) As ArrayList
+            Dim result As New ArrayList
+            For Each t As PNMLTransition In SelectedTransitions(sel)
+                If Not t.IsXor Then result.Add(t)
+            Next
+            Return result
+        End Function
+
         Public Function Applies(ByVal sel As IPNMLSelectionRO) As Boolean Implements PNMLProperties.IPNMLProperty.Applies
-            Return SelectedTransitions(sel).Count > 0
+            Return transitions(sel).Count > 0
         End Function
 
         Public Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
-            For Each t As PNMLTransition In SelectedTransitions(sel)
+            For Each t As PNMLTransition In transitions(sel)
                 Dim p As PNMLPlace = NewPlace(Below(t), t.Container)
                 Dim loopArc As New PNMLTransPlaceArc("biflow", t, p)
                 AddTokens(p, 1)
@@ -130,7 +139,8 @@ Namespace Global.PNMLSynthesis.Murata
 
     ''' <summary>
     ''' Splits each selected transition t into t, a new place and a new transition that takes over
-    ''' t's outputs, one grid step apart.
+    ''' t's outputs, one grid step apart. The new transition is an XOR transition when t is, with
+    ''' t's output weights.
     ''' </summary>
     Public Class ExpansionOfSeriesTransitions
         Implements IPNMLModifier
@@ -148,9 +158,13 @@ Namespace Global.PNMLSynthesis.Murata
         Public Sub Apply(ByVal sel As IPNMLSelection) Implements IPNMLModifier.Apply
             For Each t As PNMLTransition In SelectedTransitions(sel)
                 Dim p As PNMLPlace = NewPlace(Beside(t, 1, _grid), t.Container)
-                Dim t2 As New PNMLTransition(False, Beside(t, 2, _grid), PNMLNode.DefaultSize, t.Container)
+                Dim t2 As New PNMLTransition(t.IsXor, Beside(t, 2, _grid), PNMLNode.DefaultSize, t.Container)
                 For Each a As PNMLTransPlaceArc In t.ConnectingArcs.Clone()
-                    If a.NrTokensProduced > 0 Then MoveFlow(a, t2, a.placeNode, False)
+                    If a.NrTokensProduced > 0 Then
+                        Dim weight As Double = t.OutputWeight(a.placeNode)
+                        MoveFlow(a, t2, a.placeNode, False)
+                        t2.SetOutputWeight(a.placeNode, weight)
+                    End If
                 Next
                 Dim out As New PNMLTransPlaceArc("outflow", t, p)
                 Dim into As New PNMLTransPlaceArc("inflow", t2, p)
