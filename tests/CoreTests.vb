@@ -86,4 +86,67 @@ Public Class CoreTests
         Assert.Equal(1, p1.Marking.Count)
     End Sub
 
+    ''' <summary>
+    ''' Undo and redo on a stack with a cursor: what is added after an undo replaces the undone
+    ''' entry, Nothing is no entry, and Remove and Clear leave the cursor on what stays.
+    ''' </summary>
+    Private Shared Sub undoAndRedo(ByVal stack As Object, ByVal a As Object, ByVal b As Object, ByVal c As Object)
+        stack.Add(a) : stack.Add(b)
+        Assert.Null(stack.Unpop())
+        Assert.Same(b, stack.Pop())
+        Assert.Same(b, stack.Unpop())
+        Assert.Same(b, stack.Pop())
+        stack.Add(c) : stack.Add(Nothing)
+        Assert.Same(c, stack.Pop())
+        Assert.Same(a, stack.Pop())
+        Assert.Null(stack.Pop())
+        Assert.Same(a, stack.Unpop())
+        stack.Add(b)
+        stack.Remove(a)
+        Assert.Same(b, stack.Pop())
+        Assert.Same(b, stack.Unpop())
+        stack.Clear()
+        stack.Add(c)
+        Assert.Same(c, stack.Pop())
+        Assert.Null(stack.Pop())
+    End Sub
+
+    <Fact>
+    Public Sub UpStacksUndoAndRedo()
+        Dim doc As New PNMLDocument()
+        Dim p() As PNMLPlace = {Place(doc, 0, 0), Place(doc, 50, 0), Place(doc, 100, 0)}
+        Dim t() As PNMLTransition = {Trans(doc, 0, 50), Trans(doc, 50, 50), Trans(doc, 100, 50)}
+        Dim a() As PNMLTransPlaceArc = {Arc(p(0), t(0), True), Arc(p(1), t(1), True), Arc(p(2), t(2), True)}
+        Dim pg(2) As PNMLPage, pin(2) As PNMLReferencePlace, va(2) As PNMLPagePlaceArc, c(2) As PNMLCase
+        Dim r(2) As PNMLRole, d(2) As PNMLDocument, task(2) As PNMLTask, half(2) As PNMLHalfFiring
+        For i As Integer = 0 To 2
+            pg(i) = New PNMLPage(New Point(50 * i, 100), New Size(40, 40), doc)
+            pin(i) = New PNMLReferencePlace(New Point(0, 0), PNMLRefOrPlace.DefaultSize, p(i), pg(i).net)
+            Arc(pin(i), Trans(pg(i).net, 20, 0), True)
+            va(i) = New PNMLPagePlaceArc(pin(i))
+            c(i) = New PNMLCase()
+            r(i) = New PNMLRole("r" & i, doc, "")
+            d(i) = New PNMLDocument()
+            task(i) = New PNMLTask(t(i), c(i))
+            half(i) = New PNMLHalfFiring(True, Nothing, t(i), Nothing)
+        Next
+        undoAndRedo(New PNMLObjectUpStack(), p(0), p(1), p(2))
+        undoAndRedo(New PNMLNetElementUpStack(), p(0), t(1), a(2))
+        undoAndRedo(New PNMLNodeUpStack(), p(0), t(1), pg(2))
+        undoAndRedo(New PNMLRefOrPlaceUpStack(), p(0), pin(1), p(2))
+        undoAndRedo(New PNMLPlaceUpStack(), p(0), p(1), p(2))
+        undoAndRedo(New PNMLReferencePlaceUpStack(), pin(0), pin(1), pin(2))
+        undoAndRedo(New PNMLTransitionUpStack(), t(0), t(1), t(2))
+        undoAndRedo(New PNMLTransPlaceArcUpStack(), a(0), a(1), a(2))
+        undoAndRedo(New PNMLArcUpStack(), a(0), va(1), a(2))
+        undoAndRedo(New PNMLPagePlaceArcUpStack(), va(0), va(1), va(2))
+        undoAndRedo(New PNMLPageUpStack(), pg(0), pg(1), pg(2))
+        undoAndRedo(New PNMLNetUpStack(), d(0), pg(1).net, d(2))
+        undoAndRedo(New PNMLDocumentUpStack(), d(0), d(1), d(2))
+        undoAndRedo(New PNMLCaseUpStack(), c(0), c(1), c(2))
+        undoAndRedo(New PNMLRoleUpStack(), r(0), r(1), r(2))
+        undoAndRedo(New PNMLTaskUpStack(), task(0), task(1), task(2))
+        undoAndRedo(New PNMLHalfFiringUpStack(), half(0), half(1), half(2))
+    End Sub
+
 End Class

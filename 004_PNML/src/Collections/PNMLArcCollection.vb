@@ -314,8 +314,8 @@ Public Class PNMLArcUpStack
         For i As Integer = list.Count - 1 To current Step -1
             RemoveAt(i)
         Next
-        current += 1
         MyBase.Add(value)
+        current = list.Count
     End Sub
 
     ''' <summary>
@@ -339,6 +339,13 @@ Public Class PNMLArcUpStack
             Return elem
         End If
     End Function
+
+    ' Removing an entry below the cursor moves the cursor down.
+    Public Overrides Sub Remove(ByVal value As PNMLArc)
+        Dim i As Integer = list.IndexOf(value)
+        If i >= 0 AndAlso i < current Then current -= 1
+        MyBase.Remove(value)
+    End Sub
 
 End Class
 

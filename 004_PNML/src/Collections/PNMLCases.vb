@@ -30,7 +30,7 @@ Namespace PNML.Collections
 
     ''' <summary>
     ''' An undoable stack. The field current is a cursor into list. Pop and Unpop only move the
-    ''' cursor. Entries stay in the list until a later Add drops those above it.
+    ''' cursor. Entries stay in the list until a later Add drops those at or above it.
     ''' </summary>
     Public Class PNMLCaseUpStack
         Inherits PNMLCaseSequence
@@ -45,31 +45,37 @@ Namespace PNML.Collections
 
         Public Overrides Sub Add(ByVal value As PNMLCase)
             ' Entries are removed from the end downward so the indices still to visit stay valid.
-            ' Example: with 5 entries and current 2, indices 4 and 3 are removed, and the new case
-            ' becomes the fourth entry.
+            ' Example: with 5 entries and current 2, indices 4, 3 and 2 are removed, and the new
+            ' case becomes the third entry.
             Dim i As Integer
             ' always pushes the new case at the top of the up stack
-            For i = list.Count - 1 To current + 1 Step -1
+            For i = list.Count - 1 To current Step -1
                 RemoveAt(i)    ' for hiding the parent implementation
             Next
-            current += 1
             MyBase.Add(value)   ' for hiding the parent implementation
+            current = list.Count
         End Sub
 
         Public Function Pop() As PNMLCase Implements IPNMLCaseStack.Pop
-            ' Nothing comes back only when the list has no entries; the cursor value is not
-            ' consulted here.
-            If IsEmpty() Then Return Nothing
+            ' Nothing comes back when no entry lies below the cursor.
+            If IsEmpty() OrElse current <= 0 Then Return Nothing
             current -= 1
             ' The case is read, not removed, so it stays in the list for Unpop.
             Return CType(list(current), PNMLCase)
         End Function
 
         Public Function Unpop() As PNMLCase Implements IPNMLCaseUpStack.Unpop
-            If IsEmpty() Then Return Nothing
+            If IsEmpty() OrElse current >= list.Count Then Return Nothing
             current += 1
-            Return CType(list(current), PNMLCase)
+            Return CType(list(current - 1), PNMLCase)
         End Function
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLCase)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < current Then current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class
 

@@ -543,17 +543,17 @@ Namespace PNML.Collections
     End Sub
 
     Public Overrides Sub Add(ByVal value As PNMLObject)
-      ' Entries with an index above the cursor are removed before the new value is appended,
+      ' Entries at or above the cursor are removed before the new value is appended,
       ' walking downward so that the indices still to be removed do not shift.
-      For i As Integer = (List.Count - 1) To (current + 1) Step -1
+      For i As Integer = (List.Count - 1) To current Step -1
         RemoveAt(i)
       Next
-      current = current + 1
       MyBase.Add(value)
+      current = List.Count
     End Sub
 
     Public Function Pop() As PNMLObject Implements IPNMLObjectStack.Pop
-      If IsEmpty() Then
+      If IsEmpty() OrElse current <= 0 Then
         Return Nothing
       End If
       current = current - 1
@@ -561,12 +561,19 @@ Namespace PNML.Collections
     End Function
 
     Public Function Unpop() As PNMLObject Implements IPNMLObjectUpStack.Unpop
-      If IsEmpty() Then
+      If IsEmpty() OrElse current >= List.Count Then
         Return Nothing
       End If
       current = current + 1
-      Return CType(List(current), PNMLObject)
+      Return CType(List(current - 1), PNMLObject)
     End Function
+
+    ' Removing an entry below the cursor moves the cursor down.
+    Public Overrides Sub Remove(ByVal value As PNMLObject)
+      Dim i As Integer = List.IndexOf(value)
+      If i >= 0 AndAlso i < current Then current -= 1
+      MyBase.Remove(value)
+    End Sub
 
   End Class
 
@@ -794,15 +801,15 @@ Namespace PNML.Collections
     End Sub
 
     Public Overrides Sub Add(ByVal value As PNMLPagePlaceArc)
-      For i As Integer = (List.Count - 1) To (current + 1) Step -1
+      For i As Integer = (List.Count - 1) To current Step -1
         RemoveAt(i)
       Next
-      current = current + 1
       MyBase.Add(value)
+      current = List.Count
     End Sub
 
     Public Function Pop() As PNMLPagePlaceArc Implements IPNMLPagePlaceArcStack.Pop
-      If IsEmpty() Then
+      If IsEmpty() OrElse current <= 0 Then
         Return Nothing
       End If
       current = current - 1
@@ -810,12 +817,19 @@ Namespace PNML.Collections
     End Function
 
     Public Function Unpop() As PNMLPagePlaceArc Implements IPNMLPagePlaceArcUpStack.Unpop
-      If IsEmpty() Then
+      If IsEmpty() OrElse current >= List.Count Then
         Return Nothing
       End If
       current = current + 1
-      Return CType(List(current), PNMLPagePlaceArc)
+      Return CType(List(current - 1), PNMLPagePlaceArc)
     End Function
+
+    ' Removing an entry below the cursor moves the cursor down.
+    Public Overrides Sub Remove(ByVal value As PNMLPagePlaceArc)
+      Dim i As Integer = List.IndexOf(value)
+      If i >= 0 AndAlso i < current Then current -= 1
+      MyBase.Remove(value)
+    End Sub
 
   End Class
 
@@ -1021,15 +1035,15 @@ Namespace PNML.Collections
     End Sub
 
     Public Overrides Sub Add(ByVal value As PNMLPage)
-      For i As Integer = (List.Count - 1) To (current + 1) Step -1
+      For i As Integer = (List.Count - 1) To current Step -1
         RemoveAt(i)
       Next
-      current = current + 1
       MyBase.Add(value)
+      current = List.Count
     End Sub
 
     Public Function Pop() As PNMLPage Implements IPNMLPageStack.Pop
-      If IsEmpty() Then
+      If IsEmpty() OrElse current <= 0 Then
         Return Nothing
       End If
       current = current - 1
@@ -1037,12 +1051,19 @@ Namespace PNML.Collections
     End Function
 
     Public Function Unpop() As PNMLPage Implements IPNMLPageUpStack.Unpop
-      If IsEmpty() Then
+      If IsEmpty() OrElse current >= List.Count Then
         Return Nothing
       End If
       current = current + 1
-      Return CType(List(current), PNMLPage)
+      Return CType(List(current - 1), PNMLPage)
     End Function
+
+    ' Removing an entry below the cursor moves the cursor down.
+    Public Overrides Sub Remove(ByVal value As PNMLPage)
+      Dim i As Integer = List.IndexOf(value)
+      If i >= 0 AndAlso i < current Then current -= 1
+      MyBase.Remove(value)
+    End Sub
 
   End Class
 

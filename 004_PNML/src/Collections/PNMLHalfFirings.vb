@@ -29,7 +29,7 @@ Namespace PNML.Collections
 
     ''' <summary>
     ''' An undoable stack of half firings. The field current is a cursor into list. Pop and Unpop
-    ''' move only the cursor; a later Add discards the entries above it.
+    ''' move only the cursor; a later Add discards the entries at or above it.
     ''' </summary>
     Public Class PNMLHalfFiringUpStack
         Inherits PNMLHalfFiringSequence
@@ -44,30 +44,37 @@ Namespace PNML.Collections
 
         Public Overrides Sub Add(ByVal value As PNMLHalfFiring)
             ' Entries are removed from the end downward so lower indices keep their meaning.
-            ' Example: with 4 entries and current 1, indices 3 and 2 go, leaving 2 before the
+            ' Example: with 4 entries and current 1, indices 3, 2 and 1 go, leaving 1 before the
             ' append.
             Dim i As Integer
             ' always pushes the new half firing at the top of the up stack
-            For i = list.Count - 1 To current + 1 Step -1
+            For i = list.Count - 1 To current Step -1
                 RemoveAt(i)    ' for hiding the parent implementation
             Next
-            current += 1
             MyBase.Add(value)   ' for hiding the parent implementation
+            current = list.Count
         End Sub
 
         Public Function Pop() As PNMLHalfFiring Implements IPNMLHalfFiringStack.Pop
-            ' Emptiness is judged by the list alone; current is not checked.
-            If IsEmpty() Then Return Nothing
+            ' Nothing comes back when no entry lies below the cursor.
+            If IsEmpty() OrElse current <= 0 Then Return Nothing
             current -= 1
             ' The half firing is read but kept in the list, so Unpop can reach it again.
             Return CType(list(current), PNMLHalfFiring)
         End Function
 
         Public Function Unpop() As PNMLHalfFiring Implements IPNMLHalfFiringUpStack.Unpop
-            If IsEmpty() Then Return Nothing
+            If IsEmpty() OrElse current >= list.Count Then Return Nothing
             current += 1
-            Return CType(list(current), PNMLHalfFiring)
+            Return CType(list(current - 1), PNMLHalfFiring)
         End Function
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLHalfFiring)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < current Then current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class
 

@@ -314,16 +314,16 @@ Namespace PNML.Collections
                               ByVal value As PNMLNetElement _
                              )
 
-            ' Drops every entry at an index above current, highest first, so each RemoveAt leaves
+            ' Drops every entry at an index from current up, highest first, so each RemoveAt leaves
             ' the lower indices still to be removed in place. For example, with 5 entries and
-            ' current 2, indices 4 and 3 go, leaving 3 entries; current then becomes 3 and the
-            ' value is appended.
-            For i As Integer = list.Count - 1 To current + 1 Step -1
+            ' current 2, indices 4, 3 and 2 go, leaving 2 entries; the value is appended and
+            ' current becomes 3.
+            For i As Integer = list.Count - 1 To current Step -1
                 RemoveAt(i)
             Next i
-            current += 1
 
             MyBase.Add(value)
+            current = list.Count
 
         End Sub  'Add
 
@@ -334,7 +334,7 @@ Namespace PNML.Collections
                         ) As PNMLNetElement _
                  Implements IPNMLNetElementStack.Pop
 
-            If (IsEmpty()) Then
+            If IsEmpty() OrElse current <= 0 Then
                 Return Nothing
             End If  'stack is empty
 
@@ -350,16 +350,23 @@ Namespace PNML.Collections
                         ) As PNMLNetElement _
                  Implements IPNMLNetElementUpStack.Unpop
 
-            If (IsEmpty()) Then
+            If IsEmpty() OrElse current >= list.Count Then
                 Return Nothing
             End If  'stack is empty
 
-            ' Steps the cursor up and returns the entry at the new index; no entry is added or
+            ' Steps the cursor up and returns the entry it steps over; no entry is added or
             ' removed.
             current += 1
-            Return CType(list(current),PNMLNetElement)
+            Return CType(list(current - 1),PNMLNetElement)
 
         End Function  'Unpop
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLNetElement)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < current Then current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class  'PNMLNetElementUpStack
 
@@ -911,14 +918,14 @@ Namespace PNML.Collections
                               ByVal value As PNMLNet _
                              )
 
-            ' Drops the entries above current from the top down, so the indices still to be
+            ' Drops the entries from current up, from the top down, so the indices still to be
             ' removed do not shift.
-            For i As Integer = list.Count - 1 To current + 1 Step -1
+            For i As Integer = list.Count - 1 To current Step -1
                 RemoveAt(i)
             Next i
-            current += 1
 
             MyBase.Add(value)
+            current = list.Count
 
         End Sub  'Add
 
@@ -929,7 +936,7 @@ Namespace PNML.Collections
                         ) As PNMLNet _
                  Implements IPNMLNetStack.Pop
 
-            If (IsEmpty()) Then
+            If IsEmpty() OrElse current <= 0 Then
                 Return Nothing
             End If  'stack is empty
 
@@ -944,14 +951,21 @@ Namespace PNML.Collections
                         ) As PNMLNet _
                  Implements IPNMLNetUpStack.Unpop
 
-            If (IsEmpty()) Then
+            If IsEmpty() OrElse current >= list.Count Then
                 Return Nothing
             End If  'stack is empty
 
             current += 1
-            Return CType(list(current),PNMLNet)
+            Return CType(list(current - 1),PNMLNet)
 
         End Function  'Unpop
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLNet)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < current Then current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class  'PNMLNetUpStack
 

@@ -279,14 +279,14 @@ Namespace PNML.Collections
                           ByVal value As PNMLNode _
                          )
 
-      ' Entries above current go first, from the top down, so the indices still to be removed do
+      ' Entries from current up go first, from the top down, so the indices still to be removed do
       ' not shift.
-      For i As Integer = list.Count - 1 To current + 1 Step -1
+      For i As Integer = list.Count - 1 To current Step -1
         RemoveAt(i)
       Next i
-      current += 1
 
       MyBase.Add(value)
+      current = list.Count
 
     End Sub  'Add
 
@@ -297,7 +297,7 @@ Namespace PNML.Collections
                     ) As PNMLNode _
              Implements IPNMLNodeStack.Pop
 
-      If (IsEmpty()) Then
+      If IsEmpty() OrElse current <= 0 Then
         Return Nothing
       End If  'stack is empty
 
@@ -312,14 +312,21 @@ Namespace PNML.Collections
                     ) As PNMLNode _
              Implements IPNMLNodeUpStack.Unpop
 
-      If (IsEmpty()) Then
+      If IsEmpty() OrElse current >= list.Count Then
         Return Nothing
       End If  'stack is empty
 
       current += 1
-      Return CType(list(current),PNMLNode)
+      Return CType(list(current - 1),PNMLNode)
 
     End Function  'Unpop
+
+    ' Removing an entry below the cursor moves the cursor down.
+    Public Overrides Sub Remove(ByVal value As PNMLNode)
+      Dim i As Integer = list.IndexOf(value)
+      If i >= 0 AndAlso i < current Then current -= 1
+      MyBase.Remove(value)
+    End Sub
 
   End Class  'PNMLNodeUpStack
 

@@ -714,15 +714,15 @@ Namespace PNML.Collections
         End Sub
 
         Public Overrides Sub Add(ByVal value As PNMLPlace)
-            For i As Integer = list.Count - 1 To current + 1 Step -1
+            For i As Integer = list.Count - 1 To current Step -1
                 RemoveAt(i)
             Next
-            current += 1
             MyBase.Add(value)
+            current = list.Count
         End Sub
 
         Public Function Pop() As PNMLPlace Implements IPNMLPlaceUpStack.Pop
-            If IsEmpty() Then
+            If IsEmpty() OrElse current <= 0 Then
                 Return Nothing
             Else
                 current -= 1
@@ -731,13 +731,20 @@ Namespace PNML.Collections
         End Function
 
         Public Function Unpop() As PNMLPlace Implements IPNMLPlaceUpStack.Unpop
-            If IsEmpty() Then
+            If IsEmpty() OrElse current >= list.Count Then
                 Return Nothing
             Else
                 current += 1
-                Return DirectCast(list(current), PNMLPlace)
+                Return DirectCast(list(current - 1), PNMLPlace)
             End If
         End Function
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLPlace)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < current Then current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class
 
@@ -1053,15 +1060,15 @@ Namespace PNML.Collections
         End Sub
 
         Public Overrides Sub Add(ByVal value As PNMLReferencePlace)
-            For i As Integer = list.Count - 1 To current + 1 Step -1
+            For i As Integer = list.Count - 1 To current Step -1
                 RemoveAt(i)
             Next
-            current += 1
             MyBase.Add(value)
+            current = list.Count
         End Sub
 
         Public Function Pop() As PNMLReferencePlace Implements IPNMLReferencePlaceUpStack.Pop
-            If IsEmpty() Then
+            If IsEmpty() OrElse current <= 0 Then
                 Return Nothing
             Else
                 current -= 1
@@ -1070,13 +1077,20 @@ Namespace PNML.Collections
         End Function
 
         Public Function Unpop() As PNMLReferencePlace Implements IPNMLReferencePlaceUpStack.Unpop
-            If IsEmpty() Then
+            If IsEmpty() OrElse current >= list.Count Then
                 Return Nothing
             Else
                 current += 1
-                Return DirectCast(list(current), PNMLReferencePlace)
+                Return DirectCast(list(current - 1), PNMLReferencePlace)
             End If
         End Function
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLReferencePlace)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < current Then current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class
 

@@ -50,15 +50,15 @@ Namespace PNML.Collections
             Dim i As Integer
             ' Walks down from the end so each RemoveAt leaves the indexes still to visit
             ' unchanged.
-            For i = list.Count - 1 To _current + 1 Step -1
+            For i = list.Count - 1 To _current Step -1
                 Me.RemoveAt(i)
             Next
-            _current += 1
             MyBase.Add(value)
+            _current = list.Count
         End Sub
 
         Public Function Pop() As PNMLRefOrPlace Implements IPNMLRefOrPlaceUpStack.Pop
-            If Me.IsEmpty Then
+            If Me.IsEmpty OrElse _current <= 0 Then
                 Return Nothing
             Else
                 _current -= 1
@@ -67,15 +67,22 @@ Namespace PNML.Collections
         End Function
 
         Public Function Unpop() As PNMLRefOrPlace Implements IPNMLRefOrPlaceUpStack.Unpop
-            If Me.IsEmpty Then
+            If Me.IsEmpty OrElse _current >= list.Count Then
                 Return Nothing
             Else
                 _current += 1
-                Unpop = DirectCast(list(_current), PNMLRefOrPlace)
+                Unpop = DirectCast(list(_current - 1), PNMLRefOrPlace)
             End If
         End Function
 
         Private _current As Integer
+
+        ' Removing an entry below the cursor moves the cursor down.
+        Public Overrides Sub Remove(ByVal value As PNMLRefOrPlace)
+            Dim i As Integer = list.IndexOf(value)
+            If i >= 0 AndAlso i < _current Then _current -= 1
+            MyBase.Remove(value)
+        End Sub
 
     End Class
 

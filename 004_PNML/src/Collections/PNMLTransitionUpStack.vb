@@ -11,16 +11,16 @@ Public Class PNMLTransitionUpStack
 
     Public Overrides Sub Add(ByVal value As PNMLTransition)
         ' On détruit les éléments les plus hauts
-        For i As Integer = list.Count - 1 To current + 1 Step -1
+        For i As Integer = list.Count - 1 To current Step -1
             RemoveAt(i)
         Next
 
-        current += 1
         MyBase.Add(value)
+        current = list.Count
     End Sub
 
     Public Function Pop() As PNMLTransition Implements IPNMLTransitionStack.Pop
-        If IsEmpty() Then
+        If IsEmpty() OrElse current <= 0 Then
             Return Nothing
         End If
         ' Pop only moves the position down and removes nothing.
@@ -30,13 +30,20 @@ Public Class PNMLTransitionUpStack
     End Function
 
     Public Function Unpop() As PNMLTransition Implements IPNMLTransitionUpStack.Unpop
-        If IsEmpty() Then
+        If IsEmpty() OrElse current >= list.Count Then
             Return Nothing
         End If
         current += 1
 
-        Return CType(list(current), PNMLTransition)
+        Return CType(list(current - 1), PNMLTransition)
     End Function
+
+    ' Removing an entry below the cursor moves the cursor down.
+    Public Overrides Sub Remove(ByVal value As PNMLTransition)
+        Dim i As Integer = list.IndexOf(value)
+        If i >= 0 AndAlso i < current Then current -= 1
+        MyBase.Remove(value)
+    End Sub
 
 End Class
 End Namespace
