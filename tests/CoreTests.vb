@@ -34,6 +34,8 @@ Public Class CoreTests
         Assert.Equal(New Point(100, 40), t.Center)
         Assert.Equal(2, sel.Except(New PNMLSelection(t)).Nodes.Count)
         Assert.Equal(1, sel.Except(New PNMLSelection(p1)).Nodes.Count)
+        doc.Dimension = New Size(300, 100)
+        Assert.Equal({300, 100}, {doc.Width, doc.Height})
     End Sub
 
     <Fact>
@@ -53,6 +55,15 @@ Public Class CoreTests
         p1.Marking.Add(New PNMLTokenContent(New PNMLCase()))
         Assert.Equal(1, p1.Marking.Count)
         Assert.NotNull(m.SomeCasedToken)
+        ' Setting a count adds or removes tokens until it is reached.
+        m.SetCount(p2, 3)
+        Assert.Equal(3, p2.Marking.Count)
+        m.SetCount(p2, 1)
+        Assert.Equal(1, p2.Marking.Count)
+        ' Caseless tokens sort first and equal one another.
+        Dim order As New PNMLTokenComparer()
+        Assert.Equal(0, order.Compare(New PNMLTokenContent(), New PNMLTokenContent()))
+        Assert.Equal(-1, order.Compare(New PNMLTokenContent(), New PNMLTokenContent(New PNMLCase())))
     End Sub
 
     <Fact>
@@ -63,6 +74,13 @@ Public Class CoreTests
         Assert.True(doc.arc.IsEmpty)
         Assert.True(p1.ConnectingArcs.IsEmpty)
         Assert.Equal(2, doc.Nodes.Count)
+        ' An arc on a reference leaves the referred place too.
+        Dim page As New PNMLPage(New Point(300, 80), New Size(40, 40), doc)
+        Dim pin As New PNMLReferencePlace(New Point(-20, 0), PNMLRefOrPlace.DefaultSize, p2, page.net)
+        Dim inner As PNMLTransition = Trans(page.net, 20, 0)
+        Arc(pin, inner, True).Delete()
+        Assert.Equal(0, p2.PostDerefBag.Count(inner))
+        Assert.True(p2.ConnectingArcsInclRefs.IsEmpty)
     End Sub
 
     <Fact>
@@ -147,6 +165,84 @@ Public Class CoreTests
         undoAndRedo(New PNMLRoleUpStack(), r(0), r(1), r(2))
         undoAndRedo(New PNMLTaskUpStack(), task(0), task(1), task(2))
         undoAndRedo(New PNMLHalfFiringUpStack(), half(0), half(1), half(2))
+    End Sub
+
+    <Fact>
+    Public Sub RolesAndWorkflowValidity()
+        Dim doc As New PNMLDocument()
+        Dim emit As PNMLTransition = Trans(doc, 0, 0), collect As PNMLTransition = Trans(doc, 200, 0)
+        Dim plain As PNMLPlace = Place(doc, 100, 0)
+        Dim cased As New PNMLPlace(False, True, New Point(100, 80), PNMLRefOrPlace.DefaultSize, doc)
+        Dim casedIn As New PNMLPlace(False, True, New Point(100, 160), PNMLRefOrPlace.DefaultSize, doc)
+        Arc(plain, emit, False) : Arc(cased, emit, False) : Arc(plain, collect, True) : Arc(casedIn, collect, True)
+        ' A role links a transition also before its transitions were read.
+        Dim clerk As New PNMLRole("clerk", doc, "")
+        clerk.AddTransition(emit)
+        Assert.True(emit.PossibleRoles.Contains(clerk))
+        Dim other As New PNMLRole("other", doc, "")
+        emit.AddRole(other)
+        other.RemoveTransition(emit)
+        Assert.False(emit.PossibleRoles.Contains(other))
+        ' The emitter reaches the collector only through a place without cases.
+        Assert.False(doc.IsValid4WE)
+        Arc(cased, collect, True)
+        Assert.True(doc.IsValid4WE)
+    End Sub
+
+    <Fact>
+    Public Sub MappingsAndIdsStayTwoWay()
+        Dim p1 As PNMLPlace = Nothing, t As PNMLTransition = Nothing, p2 As PNMLPlace = Nothing
+        Chain(p1, t, p2)
+        Dim elements As New PNMLNetElementBijection()
+        elements.SetOf(p1, t)
+        elements.SetOf(p1, p2)
+        Assert.Null(elements.Original(t))
+        Assert.Same(p1, elements.Original(p2))
+        Dim nodes As New PNMLNodeBijection()
+        nodes.SetOf(p1, t)
+        nodes.SetOf(p1, Nothing)
+        Assert.Null(nodes.Original(t))
+        Dim ids As New PNMLObject2Id()
+        ids.SetId(p1, "a")
+        ids.SetId(p1, "b")
+        Assert.Null(ids.Obj("a"))
+        Assert.Same(p1, ids.Obj("b"))
+    End Sub
+
+    <Fact>
+    Public Sub ObserversHearTheirOwnType()
+        Dim doc As New PNMLDocument()
+        Dim heard As New List(Of PNMLObject)
+        Dim perType As New PNML.Observation.PNMLObjectAdditionObservatoryPerType(doc, False)
+        perType.Observable(GetType(PNMLPlace)).Attach(Sub(o) heard.Add(o))
+        Trans(doc, 0, 0)
+        Dim p As PNMLPlace = Place(doc, 50, 0)
+        Assert.Equal(New PNMLObject() {p}, heard.ToArray())
+        Dim elements As New PNMLObservableNetElements()
+        elements.Clear()
+        Assert.False(elements.Changed)
+        elements.Add(p)
+        elements.Clear()
+        Assert.True(elements.Changed)
+    End Sub
+
+    <Fact>
+    Public Sub TimedMarkingKeepsJobsPerTime()
+        Dim p1 As PNMLPlace = Nothing, t As PNMLTransition = Nothing, p2 As PNMLPlace = Nothing
+        Dim doc As PNMLDocument = Chain(p1, t, p2)
+        Dim other As PNMLTransition = Trans(doc, 100, 100)
+        Dim marking As IPNMLTimedTransitionMarking = doc.GameState.TransitionMarking
+        Dim job As New PNMLJob(New PNMLTokenContent(), Nothing, 0)
+        Dim later As New PNMLJob(New PNMLTokenContent(), Nothing, 0)
+        marking.Add(t, 1.0, job)
+        marking.Add(other, 2.0, later)
+        Dim times As New List(Of Double)
+        For Each time As Double In marking.ProductionTimesFor(other)
+            times.Add(time)
+        Next
+        Assert.Equal({2.0}, times.ToArray())
+        Assert.Null(marking.RemoveSomeMatchIfNext(other, later))
+        Assert.Same(job, marking.RemoveSomeMatchIfNext(t, job))
     End Sub
 
 End Class

@@ -66,6 +66,16 @@ Public Class TokenGameTests
         Assert.True(game.TryToConsumeAsXor(t, i2, 1, Nothing))
         Assert.True(game.TryToProduce(t, o2))
         Assert.Equal({1, 0, 1, 2}, {i1.Marking.Count, i2.Marking.Count, o1.Marking.Count, o2.Marking.Count})
+        ' An output whose arc is deleted is no longer drawn, whatever weight it had.
+        t.SetOutputWeight(o2, 5)
+        o2.ConnectingArcs.One.Delete()
+        game.ResetRandomGeneratorToFixed()
+        For i As Integer = 1 To 5
+            Assert.True(game.TryToConsumeAsXor(t, i1, 1, Nothing))
+            game.ForceAllFinishedJobs()
+            i1.Marking.Add(New PNMLTokenContent())
+        Next
+        Assert.Equal({6, 2}, {o1.Marking.Count, o2.Marking.Count})
     End Sub
 
     <Fact>

@@ -490,13 +490,13 @@ Partial Public Class PNMLDocument
         Dim place As PNMLPlace
         Dim postTrans As PNMLTransition
         Dim foundCollector As PNMLTransition
-        ' Depth-first through every post-place. The first collector found is returned, so the
-        ' result depends on enumeration order.
+        ' Depth-first through every case sensitive post-place. The first collector found is
+        ' returned, so the result depends on enumeration order.
         Dim placeEnum As IPNMLPlaceEnumerator = trans.PostDerefBag.GetEnumerator()
         Dim postTransEnum As IPNMLTransitionEnumerator
         While (placeEnum.MoveNext())
             place = placeEnum.Current
-            If Not visited.Contains(place) Then 'optimization
+            If place.IsCaseSensitive AndAlso Not visited.Contains(place) Then 'optimization
                 visited.Add(place)
                 postTransEnum = place.PostDerefBag.GetEnumerator()
                 While (postTransEnum.MoveNext())

@@ -241,13 +241,13 @@ Namespace PNML
 
         Public ReadOnly Property Height() As Integer
             Get
-                Return _dimension.Width
+                Return _dimension.Height
             End Get
         End Property
 
         Public ReadOnly Property Width() As Integer
             Get
-                Return _dimension.Height
+                Return _dimension.Width
             End Get
         End Property
 

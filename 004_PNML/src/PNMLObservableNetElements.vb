@@ -14,7 +14,7 @@ Namespace PNML
         End Sub
 
         Public Overrides Sub Clear()
-            _changed = IsEmpty()
+            _changed = Not IsEmpty()
             MyBase.Clear()
         End Sub
 

@@ -365,6 +365,12 @@ Public MustInherit Class PNMLRefOrPlace
         ' "Me" is still a direct adjacent of arc.
 
         _connectingArcsInclRefs.Remove(arc)
+        ' The arc also leaves the inclusive arc set of every node up the chain.
+        If TypeOf Me Is PNMLReferencePlace Then
+            For Each antiRef As PNMLRefOrPlace In DirectCast(Me, PNMLReferencePlace).RecRef
+                antiRef._connectingArcsInclRefs.Remove(arc)
+            Next antiRef
+        End If
 
         MyBase.OnDeletingArc(arc)
     End Sub

@@ -185,18 +185,15 @@ Public Class PNMLRole
         End Get
     End Property
     Public Sub AddTransition(ByVal trans As PNMLTransition)
-        ' Does nothing until Transitions has been read once and the cache exists.
-        If _transitions Is Nothing Then Return
-        ' The Contains check makes a repeated call a no-op, so trans.AddRole runs once for each
-        ' pairing.
-        If Not _transitions.Contains(trans) Then
+        ' Reading Transitions builds the cache when it does not exist yet. The Contains check
+        ' makes a repeated call a no-op, so trans.AddRole runs once for each pairing.
+        If Not Transitions.Contains(trans) Then
             _transitions.Add(trans)
             trans.AddRole(Me)
         End If
     End Sub
     Public Sub RemoveTransition(ByVal trans As PNMLTransition)
-        If _transitions Is Nothing Then Return
-        If _transitions.Contains(trans) Then
+        If Transitions.Contains(trans) Then
             _transitions.Remove(trans)
             trans.RemoveRole(Me)
         End If

@@ -203,11 +203,13 @@ Partial Public Class PNMLSelection
                 r.Width = (bb.Left - r.Left)
             ElseIf pt.X > bb.Right Then
                 r.Width = (r.Right - bb.Right)
+                r.X = bb.Right
             End If
             If pt.Y < bb.Top Then
                 r.Height = (bb.Top - r.Top)
             ElseIf pt.Y > bb.Bottom Then
                 r.Height = (r.Bottom - bb.Bottom)
+                r.Y = bb.Bottom
             End If
         Next
 

@@ -63,8 +63,10 @@ Public Class PNMLTokenComparer
         ' DirectCast throws InvalidCastException if either argument is not a PNMLTokenContent.
         Dim xx As PNMLTokenContent = DirectCast(x, PNMLTokenContent)
         Dim yy As PNMLTokenContent = DirectCast(y, PNMLTokenContent)
-        ' A caseless token sorts first; otherwise the cases are compared.
+        ' A caseless token sorts first, two caseless tokens are equal; otherwise the cases are
+        ' compared.
         If xx.tokenCase Is Nothing Then
+            If yy.tokenCase Is Nothing Then Return 0
             Return -1
         End If
         If yy.tokenCase Is Nothing Then

@@ -550,8 +550,8 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
             Dim result As New PNMLPlaceBag
 
             For Each TPArc As PNMLTransPlaceArc In Me.ConnectingArcs
-                ' Unlike PostDerefBag, every connecting arc writes an entry here, even one that
-                ' consumes 0 tokens.
+                ' Every connecting arc sets a count here, but the bag keeps no zero counts, so a
+                ' place reached only by arcs consuming 0 tokens is absent, as in PostDerefBag.
                 result.SetCount(TPArc.placeNode.MyPlace, result.Count(TPArc.placeNode.MyPlace) + TPArc.NrTokensConsumed)
             Next
 
@@ -714,7 +714,13 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
     Public Function AnyOutput(ByVal gen As IUniform01RandomGenerator) As PNMLRefOrPlace
         ' The weighted draw is used only for an Xor transition whose table already has entries.
         ' The TotalOutputWeight call in the test also stores the default 1 for every successor
-        ' before the draw. Otherwise any successor is drawn by Postset.Any.
+        ' before the draw. Otherwise any successor is drawn by Postset.Any. A place that is no
+        ' longer a successor, its arc deleted or turned around, first loses its weight.
+        Dim weighted As New PNMLRefOrPlaces
+        weighted.AddRange(_outputWeights)
+        For Each rP As PNMLRefOrPlace In weighted
+            If Not Me.Postset.Contains(rP) Then _outputWeights.SetWeight(rP, 0)
+        Next
         If _outputWeights IsNot Nothing AndAlso Not _outputWeights.IsEmpty AndAlso _
             Me.IsXor AndAlso (Not Me.TotalOutputWeight = 0) Then Return _outputWeights.Any(gen)
 

@@ -17,6 +17,8 @@ Namespace PNML.Collections
             ' The original currently mapped to image loses its mapping first, so two originals
             ' never share one image.
             _orig2image.SetOf(Original(image), Nothing)
+            ' Likewise the image currently mapped from orig loses its way back to orig.
+            _image2orig.SetOf([Of](orig), Nothing)
             _orig2image.SetOf(orig, image)
             ' The inverse is kept in step so Original answers from its own map rather than by
             ' searching.

@@ -108,6 +108,7 @@ Public NotInheritable Class PNMLNodeBijection
     ' previous original from that map. For example, with a→x already set, SetOf(b, x) first
     ' removes a, then stores b→x and x→b.
     _orig2image.SetOf(Me.Original(image), Nothing) 'disconnect from old image (if any)
+    _image2orig.SetOf(Me.Of(origNode), Nothing) 'and the old image of origNode from it
     ' With a Nothing image this removes origNode's forward entry, and the backward SetOf then
     ' ignores its Nothing key.
     _orig2image.SetOf(origNode, image)

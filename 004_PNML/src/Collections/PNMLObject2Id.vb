@@ -63,9 +63,9 @@ Namespace PNML.Collections
           Return
         End If
 
-        If _obj2id.Contains(newId) Then
-          'object oik refons ot the same Id that is tobe assigne to this object.  Remove it.                        
-          _id2obj.Remove(_id2obj(pnmlObj))
+        If _obj2id.Contains(pnmlObj) Then
+          'The object's old id no longer resolves to it.  Remove it.
+          _id2obj.Remove(_obj2id(pnmlObj))
         End If
         ' Assigning through the Hashtable indexer adds or replaces, so no Contains check is
         ' needed.

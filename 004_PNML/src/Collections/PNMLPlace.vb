@@ -168,14 +168,14 @@ Namespace PNML.Collections
         End Function
 
         Public Sub SetCount(ByVal place As PNMLPlace, ByVal n As Integer) Implements IPNMLPlaceMarking.SetCount
-            If n < Me.Count(place) Then
+            If n > Me.Count(place) Then
                 If Not place.IsCaseSensitive Then
-                    While n < Me.Count(place)
+                    While n > Me.Count(place)
                         Item(place).Add(New PNMLTokenContent) 'this is dirty: uncased tokens should be able to reduce by subtraction of numbers
                     End While
                 End If
-            ElseIf n > Me.Count(place) Then
-                While n > Me.Count(place)
+            ElseIf n < Me.Count(place) Then
+                While n < Me.Count(place)
                     Item(place).RemoveOne()
                 End While
             End If

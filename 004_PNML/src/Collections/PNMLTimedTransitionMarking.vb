@@ -84,24 +84,31 @@ Public NotInheritable Class PNMLTimedTransitionMarking
         Return New PNMLTransitionMarkingTimeEnumerable(Me, trans)
     End Function
     ''' <summary>
-    ''' Yields the time keys of the owning marking in ascending order.
+    ''' Yields the time keys of the owning marking in ascending order; given a transition, only
+    ''' the times at which it has a job.
     ''' </summary>
     Private Class PNMLTransitionMarkingTimeEnumerable
         Implements IPNMLTimeEnumerable
 
         Private _ttm As PNMLTimedTransitionMarking
+        Private _trans As PNMLTransition
         Sub New(ByVal ttm As PNMLTimedTransitionMarking)
             _ttm = ttm
         End Sub
         Sub New(ByVal ttm As PNMLTimedTransitionMarking, ByVal trans As PNMLTransition)
             _ttm = ttm
+            _trans = trans
         End Sub
         Private Class PNMLTimeEnumerator
             Implements IPNMLTimeEnumerator
 
             Private _timeEnumerator As IEnumerator
-            Sub New(ByVal ttm As PNMLTimedTransitionMarking)
+            Private _ttm As PNMLTimedTransitionMarking
+            Private _trans As PNMLTransition
+            Sub New(ByVal ttm As PNMLTimedTransitionMarking, ByVal trans As PNMLTransition)
                 _timeEnumerator = ttm._transitionMarkingsByTime.Keys.GetEnumerator()
+                _ttm = ttm
+                _trans = trans
             End Sub
             Private ReadOnly Property Current() As Double Implements IPNMLTimeEnumerator.Current
                 Get
@@ -109,14 +116,17 @@ Public NotInheritable Class PNMLTimedTransitionMarking
                 End Get
             End Property
             Private Function MoveNext() As Boolean Implements IPNMLTimeEnumerator.MoveNext
-                Return _timeEnumerator.MoveNext()
+                Do While _timeEnumerator.MoveNext()
+                    If _trans Is Nothing OrElse _ttm.item(Current).SomeJobFor(_trans) IsNot Nothing Then Return True
+                Loop
+                Return False
             End Function
             Private Sub Reset() Implements IPNMLTimeEnumerator.Reset
                 _timeEnumerator.Reset()
             End Sub
         End Class
         Private Function GetEnumerator() As IPNMLTimeEnumerator Implements IPNMLTimeEnumerable.GetEnumerator
-            Return New PNMLTimeEnumerator(_ttm)
+            Return New PNMLTimeEnumerator(_ttm, _trans)
         End Function
     End Class
 
@@ -193,6 +203,7 @@ Public NotInheritable Class PNMLTimedTransitionMarking
         Dim trmk As PNMLTransitionMarking = item(nextTime)
         If trmk Is Nothing Then Return Nothing
         Dim ret As PNMLJob = trmk.RemoveSomeMatch(trans, jobSpec)
+        If ret Is Nothing Then Return Nothing
         If ret.Worker IsNot Nothing AndAlso _busyActors IsNot Nothing Then
             _busyActors.Remove(ret.Worker)
         End If

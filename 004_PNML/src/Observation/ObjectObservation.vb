@@ -66,6 +66,7 @@ Public Class PNMLObjectAdditionObservatoryPerType
     retval = New PNMLObjectObservatory
     ' Registered before the walk, so later lookups of t find it.
     Me._type2obs.Add(t, retval) 'assure that the chain will stop at this time
+    Dim asked As IPNMLObjectObservatory = retval
 
     Static casi As Type = GetType(PNMLObject)
 
@@ -87,7 +88,8 @@ Public Class PNMLObjectAdditionObservatoryPerType
       t = bt
       retval = ob
     End While
-    Return retval
+    ' retval walked up the chain; the observatory of t itself is returned.
+    Return asked
   End Function
 End Class
 Public MustInherit Class PNMLObjectObservable
