@@ -61,11 +61,18 @@ Public Class TokenGameTests
 
         t.IsXor = True
         Dim choice As PNML.Collections.PNMLPlaceMarking = game.AnyXorConsumption(New PNMLTransition(True, Point.Empty, PNMLNode.DefaultSize, doc))
+        Assert.Null(game.AnyXorConsumption(t))
+        i1.Marking.Add(New PNMLTokenContent())
+        ' One input place is a whole XOR consumption.
+        Dim one As New PNML.Collections.PNMLPlaceMarking()
+        one(i1).Add(i1.Marking.One)
+        Assert.NotNull(game.TryToConsume(t, one, Nothing))
+        Assert.True(game.TryToProduce(t, o1))
         i1.Marking.Add(New PNMLTokenContent())
         i2.Marking.Add(New PNMLTokenContent())
         Assert.True(game.TryToConsumeAsXor(t, i2, 1, Nothing))
         Assert.True(game.TryToProduce(t, o2))
-        Assert.Equal({1, 0, 1, 2}, {i1.Marking.Count, i2.Marking.Count, o1.Marking.Count, o2.Marking.Count})
+        Assert.Equal({1, 0, 2, 2}, {i1.Marking.Count, i2.Marking.Count, o1.Marking.Count, o2.Marking.Count})
         ' An output whose arc is deleted is no longer drawn, whatever weight it had.
         t.SetOutputWeight(o2, 5)
         o2.ConnectingArcs.One.Delete()
@@ -75,7 +82,7 @@ Public Class TokenGameTests
             game.ForceAllFinishedJobs()
             i1.Marking.Add(New PNMLTokenContent())
         Next
-        Assert.Equal({6, 2}, {o1.Marking.Count, o2.Marking.Count})
+        Assert.Equal({7, 2}, {o1.Marking.Count, o2.Marking.Count})
     End Sub
 
     <Fact>
@@ -92,6 +99,18 @@ Public Class TokenGameTests
         game.ForceAllFinishedJobs()
         Assert.Equal(1, p2.Marking.Count)
         Assert.False(game.CanAdvance)
+        ' What is due is produced, and that counts as advancing, even while an XOR job with two
+        ' outputs still waits for its target.
+        Dim x As PNMLTransition = Trans(doc, 100, 100, True)
+        Dim q As PNMLPlace = Place(doc, 40, 100, 1)
+        Arc(q, x, True) : Arc(Place(doc, 160, 80), x, False) : Arc(Place(doc, 160, 120), x, False)
+        t.ProcessingTimeMean = 0
+        p1.Marking.Add(New PNMLTokenContent())
+        Assert.True(game.TryToConsumeAsAnd(t, Nothing))
+        Assert.True(game.TryToConsumeAsXor(x, q, 1, Nothing))
+        Assert.True(game.TryToAdvanceToNextConsumptionOrDisambiguation())
+        Assert.Equal(2, p2.Marking.Count)
+        Assert.True(game.CanProduce)
     End Sub
 
     <Fact>
@@ -134,6 +153,75 @@ Public Class TokenGameTests
         Assert.Equal(5, steps)
         Assert.Equal(0, a.Marking.Count)
         Assert.Equal(1, b.Marking.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ReportsFollowTheMonitoredGame()
+        ' Cases wait in a place that nothing takes from; the second game's clock stays behind the
+        ' first one's.
+        Dim report As New PNMLGameReporter()
+        For Each horizon As Double In {10.0, 3.0}
+            Dim doc As New PNMLDocument()
+            Dim emit As PNMLTransition = Trans(doc, 0, 40)
+            emit.ProcessingTimeMean = 1
+            Arc(casedPlace(doc, 60), emit, False)
+            Dim game As New PNMLGame(doc.GameState)
+            report.Monitor(game)
+            Dim until As Double = horizon
+            Call New PNMLSimulator(game, Function() game.State.Now >= until, Nothing).Run()
+            Dim waited As Double = 0
+            For Each row As Data.DataRow In report.ToTable(False).Rows
+                waited += CDbl(row("wait time"))
+            Next
+            Assert.True(waited > 0)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Holds the end notices the simulator sends, as a window's message queue does.
+    ''' </summary>
+    Private Class Window
+        Implements ComponentModel.ISynchronizeInvoke
+        Public Notices As New Concurrent.ConcurrentQueue(Of [Delegate])
+        Public Function Invoke(ByVal method As [Delegate], ByVal args() As Object) As Object Implements ComponentModel.ISynchronizeInvoke.Invoke
+            Notices.Enqueue(method)
+            Return Nothing
+        End Function
+        Public Function BeginInvoke(ByVal method As [Delegate], ByVal args() As Object) As IAsyncResult Implements ComponentModel.ISynchronizeInvoke.BeginInvoke
+            Throw New NotSupportedException()
+        End Function
+        Public Function EndInvoke(ByVal result As IAsyncResult) As Object Implements ComponentModel.ISynchronizeInvoke.EndInvoke
+            Throw New NotSupportedException()
+        End Function
+        Public ReadOnly Property InvokeRequired As Boolean Implements ComponentModel.ISynchronizeInvoke.InvokeRequired
+            Get
+                Return True
+            End Get
+        End Property
+        Public Sub Pump()
+            Dim notice As [Delegate] = Nothing
+            While Not Notices.TryDequeue(notice)
+                Threading.Thread.Sleep(10)
+            End While
+            notice.DynamicInvoke()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AnEndNoticeAfterARestartLeavesTheNewRunAlone()
+        Dim game As New PNMLGame(orders().GameState)
+        Dim window As New Window()
+        Dim halted As Integer = 0
+        Dim simulation As New PNMLSimulation(game, Nothing, Sub() halted += 1, Function() False, window)
+        simulation.StartIfPossible()
+        simulation.HaltIfRunningAndWait()
+        simulation.StartIfPossible()
+        window.Pump()
+        Assert.Equal(0, halted)
+        Assert.True(simulation.IsRunning)
+        simulation.HaltIfRunningAndWait()
+        window.Pump()
+        Assert.Equal(1, halted)
     End Sub
 
 End Class

@@ -490,7 +490,7 @@ Public NotInheritable Class PNMLGame
         Get
             Dim d As PNMLPlaceMarking
             d = Me.Consumption(trans)
-            If Not d.HasPlaces Then Return d
+            If d Is Nothing OrElse Not d.HasPlaces Then Return d
 
             '' Only picks one consumption even if they are different
             Dim dp As New PNMLPlaces
@@ -946,11 +946,12 @@ Public NotInheritable Class PNMLGame
         '' The check should be for all cases, not only for one (besides empty case)
         If nt > 1 AndAlso trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then Return Nothing
 
-        ' The consumption must name at least as many places as the preset holds. Only the numbers
-        ' are compared here.
+        ' The consumption must name at least as many places as the preset holds, or one place for
+        ' an XOR transition. Only the numbers are compared here.
         For Each p As PNMLPlace In consToCase
             If nt = 0 Then Return Nothing
             nt -= 1
+            If trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then Exit For
         Next
 
         '' remove tokens
@@ -1006,6 +1007,7 @@ Public NotInheritable Class PNMLGame
         For Each p As PNMLPlace In consToCase
             If nt = 0 Then Throw New System.Exception("The consumption is missing a place")
             nt = nt - 1
+            If trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then Exit For
         Next
 
         '' remove tokens
@@ -1360,7 +1362,7 @@ Public NotInheritable Class PNMLGame
             ' one.
             If Me.CanProduce Then
                 ' found nothing to do but supposes something to do
-                Exit Function
+                Return advanced
             Else
                 ' Nothing else is due now, so time moves to the next due time and the loop runs
                 ' again. TryToAdvanceTime does not move time while any transition can consume.

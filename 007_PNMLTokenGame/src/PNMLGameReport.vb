@@ -400,10 +400,12 @@ Public Class PNMLGameReport
                 combi._lastSink = otherCr._lastSink
             End If
             ' A start of NegativeInfinity means no event yet, so the other report's start is taken
-            ' instead of the minimum. The end needs no such check, since NegativeInfinity loses
-            ' any Max.
+            ' instead of the minimum, on either side. The end needs no such check, since
+            ' NegativeInfinity loses any Max.
             If Double.IsNegativeInfinity(Me._startTime) Then
                 combi._startTime = otherCr._startTime
+            ElseIf Double.IsNegativeInfinity(otherCr._startTime) Then
+                combi._startTime = Me._startTime
             Else
                 combi._startTime = Math.Min(Me._startTime, otherCr._startTime)
             End If

@@ -28,6 +28,7 @@ Public Class PNMLGameReporter : Inherits PNMLGameReport
         End If
 
         _game = gameState
+        _lastReportedMarkerTime = Double.NegativeInfinity
 
         If _game IsNot Nothing Then
             _game.OnConsumption(New PNMLJobObserverDelegate(AddressOf reflectConsumption))
@@ -76,8 +77,9 @@ Public Class PNMLGameReporter : Inherits PNMLGameReport
                                    ByVal trans As PNMLTransition, _
                                    ByVal processingTime As Double)
         If _game Is Nothing Then Exit Sub
-        ' Role time accumulates only for jobs whose worker has a role, keyed by that role.
-        Me(job.work.tokenCase).ReflectConsumption(job, trans, Now, processingTime)
+        ' Role time accumulates only for jobs whose worker has a role, keyed by that role. A job
+        ' without work is pooled under the Nothing case key, as in reflectProduction.
+        Me(If(job.work Is Nothing, Nothing, job.work.tokenCase)).ReflectConsumption(job, trans, Now, processingTime)
         If job.worker IsNot Nothing AndAlso job.worker.Role IsNot Nothing Then
             With _totalRoleTime
                 .Item(job.worker.Role) += processingTime
@@ -117,15 +119,18 @@ Public Class PNMLGameReporter : Inherits PNMLGameReport
         Return MyBase.AggregatedBySourceAndSink()
     End Function
 
+    ''' <summary>
+    ''' Monitor starts it again for each game.
+    ''' </summary>
+    Private _lastReportedMarkerTime As Double = Double.NegativeInfinity
     Private Sub updateWaitingTimes()
-        ' A Static local in an instance method is kept per instance. The update runs at most
-        ' once per simulated time: for example, two reports at Now = 5 update only once.
-        Static lastReportedMarkerTime As Double = Double.NegativeInfinity
-        If Not (Now > lastReportedMarkerTime) Then Exit Sub
-        lastReportedMarkerTime = Now
+        ' The update runs at most once per simulated time: for example, two reports at Now = 5
+        ' update only once.
+        If Not (Now > _lastReportedMarkerTime) Then Exit Sub
+        _lastReportedMarkerTime = Now
         'if nothing has changed than there is nothing to do...
         For Each c As PNMLCase In Cases
-            Me(c).UpdateWaitingTime(lastReportedMarkerTime)
+            Me(c).UpdateWaitingTime(_lastReportedMarkerTime)
         Next
         'and the orphan case if needed:
         Me(CType(Nothing, PNMLCase)).UpdateWaitingTime(Now)

@@ -270,6 +270,8 @@ Public Class PNMLSimulator
     ''' being notified of this event in GUI thread.
     ''' </summary>
     Private Sub onRunEnd()
+        ' A run started since this one ended owns the handle and will notify its own end.
+        If IsRunning Then Exit Sub
         'the simulator is not running, then clean the ref to it
         _waitOnMe = Nothing
         ' _waitOnMe is cleared before the observers are notified, so an observer that calls
