@@ -88,6 +88,14 @@ Public Class Pnml2AnyTests
     End Sub
 
     <Fact>
+    Public Sub OperationsApplyToFilesAndStandardInput()
+        Dim dir As String = Folder("net.pnml", net())
+        Dim marking As String = "# initial marking:" & vbLf & "3 1 1 "
+        Assert.Contains(marking, RunProgram("Pnml2Any.exe", "-type=pim -operation=add-token net.pnml", dir).Output)
+        Assert.Contains(marking, RunProgram("Pnml2Any.exe", "-type=pim -operation=add-token", dir, net()).Output)
+    End Sub
+
+    <Fact>
     Public Sub UnknownOptionsAndMissingFiles()
         Dim dir As String = Folder("net.pnml", net())
         Assert.StartsWith("Usage:", RunProgram("Pnml2Any.exe", "-colour=red net.pnml", dir).Output)

@@ -43,7 +43,7 @@ Public Module Main
             Return
          End If
          If pnmlFilesProvided.Count = 0 Then
-            conv.ConvertedStdinToStdout()
+            conv.ConvertedStdinToStdout(op)
          Else
             For Each f As String In pnmlFilesProvided
                If Not File.Exists(f) Then
