@@ -97,7 +97,8 @@ Public Class Pnml2AnyTests
 
     <Fact>
     Public Sub UnknownOptionsAndMissingFiles()
-        Dim dir As String = Folder("net.pnml", net())
+        Dim dir As String = Folder("net.pnml", net(), "my net.pnml", net())
+        Assert.StartsWith("PIM 1.0", RunProgram("Pnml2Any.exe", "-type=pim ""my net.pnml""", dir).Output)
         Assert.StartsWith("Usage:", RunProgram("Pnml2Any.exe", "-colour=red net.pnml", dir).Output)
         Dim run As Run = RunProgram("Pnml2Any.exe", "-type=pim missing.pnml net.pnml", dir)
         Assert.Contains("Warning: file 'missing.pnml' does not exist, ignored", run.Errors)

@@ -153,12 +153,16 @@ Public Class PnmlIOTests
     <Fact>
     Public Sub Pnml2PnmlConvertsStandardInputAndFiles()
         Dim pnml As String = ToPnml(richNet())
-        Dim dir As String = Folder("a.pnml", pnml, "bad.pnml", "not xml")
+        Dim dir As String = Folder("a.pnml", pnml, "bad.pnml", "not xml", "my net.pnml", pnml)
         Dim fromStdin As Run = RunProgram("Pnml2Pnml.exe", "", dir, pnml)
         Assert.Equal(3, FromPnml(fromStdin.Output.TrimStart(ChrW(&HFEFF))).place.Count)
         Dim fromFiles As Run = RunProgram("Pnml2Pnml.exe", "bad.pnml a.pnml", dir)
         Assert.Contains("Problems reading the input:", fromFiles.Errors)
         Assert.Equal(fromStdin.Output, fromFiles.Output)
+        ' A missing file is reported and the next one, whose name holds a space, still converts.
+        Dim spaced As Run = RunProgram("Pnml2Pnml.exe", "missing.pnml ""my net.pnml""", dir)
+        Assert.Contains("Problems reading the input:", spaced.Errors)
+        Assert.Equal(fromStdin.Output, spaced.Output)
         Dim again As Run = RunProgram("Pnml2Pnml.exe", "", dir, fromStdin.Output.TrimStart(ChrW(&HFEFF)))
         Assert.Equal(fromStdin.Output, again.Output)
     End Sub

@@ -13,10 +13,10 @@ Public Module Main
     <STAThread()> _
     Sub Main()
         Try
-            Dim args As String() = Command.Split(" ".ToCharArray)
-            ' An empty command line splits into one empty string, the only case that reads
-            ' standard input.
-            If args.Length = 1 AndAlso args(0).Length = 0 Then
+            ' The arguments as the runtime parsed them, past the program itself, so a quoted name
+            ' holding a space stays whole. With no arguments standard input is read.
+            Dim args As String() = Environment.GetCommandLineArgs().Skip(1).ToArray()
+            If args.Length = 0 Then
                 ' Read PNML from standard input
                 convertPnmlFromStdInput()
             Else
@@ -24,8 +24,13 @@ Public Module Main
                 Dim file As String
                 For Each file In args
                     ' Redirecting Console.In lets each file reuse the same routine; a file that
-                    ' cannot be opened ends all remaining files.
-                    Console.SetIn(New StreamReader(file))
+                    ' cannot be opened is reported like an unreadable one, and the next file follows.
+                    Try
+                        Console.SetIn(New StreamReader(file))
+                    Catch ex As Exception
+                        Console.Error.WriteLine("Problems reading the input: " + ex.Message)
+                        Continue For
+                    End Try
                     convertPnmlFromStdInput()
                 Next
             End If

@@ -5,9 +5,9 @@ Public Module Main
    <STAThread()> _
    Public Sub Main()
       Try
-         ' Arguments are split on single spaces, so a file path containing a space becomes two
-         ' arguments. Empty pieces from repeated spaces are skipped.
-         Dim args As String() = Command().Split(" "c)
+         ' The arguments as the runtime parsed them, past the program itself, so a quoted file path
+         ' containing a space stays one argument. Empty arguments are skipped.
+         Dim args As String() = Environment.GetCommandLineArgs().Skip(1).ToArray()
          Dim pnmlFilesProvided As ArrayList = New ArrayList()
          Dim outputType As String = "pnml"
          Dim op As String = ""
