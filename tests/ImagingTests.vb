@@ -15,6 +15,7 @@ Public Class ImagingTests
             Assert.True(c.G > c.R AndAlso c.G > c.B)
         End Using
         Assert.Equal(New Point(100, 40), t.Center)
+        Assert.Equal(Imaging.ImageFormat.Png.Guid, Utilities.ImageFormat(".PNG").Guid)
     End Sub
 
     <Fact>

@@ -20,11 +20,11 @@ Friend NotInheritable Class ScalableLineCap
 
     ''' <summary>
     ''' Works on a clone, so setting WidthScale never changes the shared unscaled cap. The caller
-    ''' owns the returned cap.
+    ''' owns the returned cap. A cap with no shape, such as none, gives Nothing.
     ''' </summary>
     Friend Function Scaled(ByVal factor As Single) As CustomLineCap
         Scaled = Nothing
-        If Me Is Nothing Then Return Scaled
+        If Unscaled Is Nothing Then Return Scaled
         Scaled = DirectCast(Unscaled.Clone(), CustomLineCap)
         Scaled.WidthScale = factor
     End Function

@@ -40,16 +40,16 @@ Public Module Utilities
         If _extension2encoder Is Nothing Then
             initialize()
         End If
-        ' An empty extension gives Nothing. The leading dot is optional, so ".png" and "png" look
-        ' up the same key.
+        ' An empty extension gives Nothing. The leading dot is optional and the keys are lower case,
+        ' so ".PNG" and "png" look up the same key.
         If fileExt = "" Then
             Return Nothing
         End If
         If fileExt.StartsWith(".") Then
             fileExt = fileExt.Substring(1)
         End If
-        If _extension2encoder.Contains(fileExt) Then
-            Return DirectCast(_extension2encoder(fileExt), ImageCodecInfo)
+        If _extension2encoder.Contains(fileExt.ToLower) Then
+            Return DirectCast(_extension2encoder(fileExt.ToLower), ImageCodecInfo)
         End If
         Return Nothing
     End Function

@@ -11,9 +11,12 @@ Imports System.Drawing.Drawing2D
 Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
 
 #Region "Drawing and Marking Configuration Info"
+    ''' <summary>
+    ''' The system's shared brush, so no read makes a brush to dispose.
+    ''' </summary>
     Protected Shared ReadOnly Property shadowFill() As Brush
         Get
-            Return New System.Drawing.SolidBrush(Color.LightGray)
+            Return Brushes.LightGray
         End Get
     End Property
 
