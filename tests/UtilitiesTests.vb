@@ -42,6 +42,10 @@ Public Class UtilitiesTests
         Dim first As Double() = {gen.NextDouble(), gen.NextDouble(), gen.NextDouble()}
         gen.Seed = 42
         Assert.Equal(first, {gen.NextDouble(), gen.NextDouble(), gen.NextDouble()})
+        ' A generator seeded from the clock tells its seed, so its sequence can be replayed.
+        gen = New SeedableUniform01RandomGenerator()
+        Dim replay As ISeedableUniform01RandomGenerator = New SeedableUniform01RandomGenerator(gen.Seed)
+        Assert.Equal({gen.NextDouble(), gen.NextDouble()}, {replay.NextDouble(), replay.NextDouble()})
     End Sub
 
     ''' <summary>

@@ -18,7 +18,8 @@ Public Class SeedableUniform01RandomGenerator
 
 
 	Public Sub New()
-		_seed = Seed
+		' Seeded from the clock, and through Seed, so that the seed can be read back and replayed.
+		Seed = Environment.TickCount
 	End Sub
 
 	Private _seed As Integer
