@@ -1,5 +1,3 @@
-Imports System.Reflection
-Imports System.Reflection.Emit
 Imports System.Xml
 Imports PNML
 Imports PNMLIO
