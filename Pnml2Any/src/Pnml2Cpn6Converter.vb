@@ -1,13 +1,9 @@
-Imports System.DateTime
 Imports System.IO
 Imports System.Text
 Imports System.Xml
-Imports System.Xml.Serialization
 Imports PNML
-Imports PNML.Collections
 Imports PNMLIO
 Imports PNMLUtilities
-Imports PNMLManagers
 
 ''' <summary>
 ''' Renders a net as a coloured-net file by passing its markup through an XSLT stylesheet.
@@ -23,21 +19,21 @@ Public Class Pnml2Cpn6Converter
 
    Protected Overrides Sub ToStdout(ByVal doc As PNMLDocument)
       Dim br As BinaryReader
-      Dim srtin As New StringBuilder()
-      PNMLIO.PNMLIO.Export(doc, New XmlTextWriter(New StringWriter(srtin)), Nothing)
+      Dim pnmlText As New StringBuilder()
+      PNMLIO.PNMLIO.Export(doc, New XmlTextWriter(New StringWriter(pnmlText)), Nothing)
       ' Static, so the stylesheet is loaded once and reused for every document in the run.
       Static doc2CpnXslt2Converter As New Xslt2AnyFilter("Cpn\pnml2cpn.xslt")
-      br = doc2CpnXslt2Converter.Xml2Any(New XmlTextReader(New StringReader(srtin.ToString())))
+      br = doc2CpnXslt2Converter.Xml2Any(New XmlTextReader(New StringReader(pnmlText.ToString())))
 
-      Dim ems As BinaryWriter = New BinaryWriter(Console.OpenStandardOutput())
+      Dim output As BinaryWriter = New BinaryWriter(Console.OpenStandardOutput())
       ' Copies in 2048-byte chunks. An empty chunk means the transformed output has ended.
       While True
          Dim bytesBuff As Byte() = br.ReadBytes(2048)
          If bytesBuff.Length = 0 Then
             Exit While
          End If
-         ems.Write(bytesBuff)
+         output.Write(bytesBuff)
       End While
-      ems.Close()
+      output.Close()
    End Sub
 End Class
