@@ -5,7 +5,7 @@ Imports System.Xml, System.Xml.XPath, System.Xml.Xsl, System.IO
 ''' </summary>
 Public Class Xslt2AnyFilter
 
-	Implements IXM2TextFilter
+	Implements IXml2TextFilter
 
 
 	Private _xsltProc As XslTransform
@@ -23,7 +23,7 @@ Public Class Xslt2AnyFilter
 
 
 	Public Function Xml2Any(ByVal rdr As XmlReader) As BinaryReader _
-		Implements IXM2TextFilter.Xml2Any
+		Implements IXml2TextFilter.Xml2Any
 
 		Dim xpathd As New XPathDocument(rdr)
 		Dim navig As XPathNavigator = xpathd.CreateNavigator

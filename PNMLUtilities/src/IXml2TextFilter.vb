@@ -4,7 +4,7 @@ Imports System.Xml
 ''' <summary>
 ''' For optional rendering expressions instead of xml
 ''' </summary>
-Public Interface IXM2TextFilter
+Public Interface IXml2TextFilter
     ''' <summary>
     ''' parse next portion of xml and translate it to binary array (string)
     ''' The array length returned must be zero when end of parameter rdr is reached. 
