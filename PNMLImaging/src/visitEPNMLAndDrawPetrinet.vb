@@ -82,7 +82,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         If Not IsVisible(place) Then Exit Sub
         Dim rect As New Rectangle(place.Left, place.Top, place.Width, place.Height)
 
-        Dim penToUse As Pen = Me(CType(place, PNMLNode), IsSelected(place))
+        Dim penToUse As Pen = Me(place, IsSelected(place))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(place)
 
         If place.IsStore Then
@@ -130,7 +130,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
 
         Dim rect As New Rectangle(refPlace.Left, refPlace.Top, refPlace.Width, refPlace.Height)
 
-        Dim penToUse As Pen = Me(CType(refPlace, PNMLNode), IsSelected(refPlace))
+        Dim penToUse As Pen = Me(refPlace, IsSelected(refPlace))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(refPlace)
 
         'draw refPlace's symbol
@@ -194,7 +194,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
     '  If the node is a split node, draw a line from middle of node to middle top right half of node
     '    and middle of node to middle bottom right half of node
     Private Sub drawConnectionTypeMarks(ByVal trans As PNMLTransition)
-        Dim penToUse As New Pen(Me(CType(trans, PNMLNode), IsSelected(trans)).Brush, 1)
+        Dim penToUse As New Pen(Me(trans, IsSelected(trans)).Brush, 1)
         penToUse.CustomEndCap = New AdjustableArrowCap(2, 2, True)
 
         ' Marks sit halfway between the edges and the centre. With Left 10, Width 40 and cX 30,
@@ -234,7 +234,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         Dim shadowOffsetWidth As Integer = shadowOffset.Width
         Dim shadowOffsetHeight As Integer = shadowOffset.Height
 
-        Dim penToUse As Pen = Me(CType(trans, PNMLNode), IsSelected(trans))
+        Dim penToUse As Pen = Me(trans, IsSelected(trans))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(trans)
 
         If trans.firingSemantics = PNMLTransition.e_firingSemantics.xorSem Then
@@ -328,7 +328,7 @@ Public Class visitEPNMLAndDrawPetrinet : Inherits visitEPNMLAndDraw
         Dim x As Integer = page.cX - width / 2
         Dim y As Integer = page.cY - height / 2
 
-        Dim penToUse As Pen = Me(CType(page, PNMLNode), IsSelected(page))
+        Dim penToUse As Pen = Me(page, IsSelected(page))
         Dim fillToUse As Brush = visitEPNMLAndDraw.fillToUse(page)
 
         DrawFilledRectangle(x + shadowOffset.Width, y + shadowOffset.Height, width, height, shadowFill)

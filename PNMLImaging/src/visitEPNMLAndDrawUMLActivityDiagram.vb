@@ -265,24 +265,20 @@ Public Class visitEPNMLAndDrawUMLActivityDiagram
                     bcount += 1
                 End If
             Next
-            Dim atemp As Point
-            Dim btemp As Point
+            Dim a As Point
+            Dim b As Point
             ' With no outgoing arcs the centre stands in for their mean, so the direction
             ' comes from the incoming arcs alone.
             If acount = 0 Then
-                btemp = New Point(process.cX, process.cY)
-                atemp = btemp
+                a = New Point(process.cX, process.cY)
             Else
-                btemp = New Point(Convert.ToInt32(asum.X / acount), Convert.ToInt32(asum.Y / acount))
-                atemp = btemp
+                a = New Point(Convert.ToInt32(asum.X / acount), Convert.ToInt32(asum.Y / acount))
             End If
             If bcount = 0 Then
-                btemp = New Point(process.cX, process.cY)
+                b = New Point(process.cX, process.cY)
             Else
-                btemp = New Point(Convert.ToInt32(bsum.X / bcount), Convert.ToInt32(bsum.Y / bcount))
+                b = New Point(Convert.ToInt32(bsum.X / bcount), Convert.ToInt32(bsum.Y / bcount))
             End If
-            Dim a As Point = atemp
-            Dim b As Point = btemp
 
             ' The bar is turned along the line from the mean outgoing point to the mean
             ' incoming point. With no arcs at all, d is zero and Atan2 gives 0, an unrotated

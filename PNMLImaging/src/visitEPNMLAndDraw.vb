@@ -770,7 +770,7 @@ Public MustInherit Class visitEPNMLAndDraw
         Get
             'A storenodecan always appear 
             If elem Is Nothing Then Return False
-            If CType(elem, PNML.PNMLPlace).IsStore Then Return Features.DrawStores.Value
+            If elem.IsStore Then Return Features.DrawStores.Value
 
             'channels: If a place or referenceplace has no inputs or no outputs it is the last 
             '  or first place of the channel. In this way the first and last place of 
@@ -840,7 +840,7 @@ Public MustInherit Class visitEPNMLAndDraw
     Default Friend Overloads ReadOnly Property penToUse(ByVal arc As PNML.PNMLArc, ByVal isSelected As Boolean) As Pen
         Get
             If isSelected Then Return New Pen(_selectionColor)
-            If TypeOf arc Is PNML.PNMLPagePlaceArc AndAlso CType(CType(arc, PNML.PNMLPagePlaceArc).Pin, PNML.PNMLRefOrPlace).ConnectingArcsInclRefs.IsEmpty Then Return New Pen(arcNotConnectedColor)
+            If TypeOf arc Is PNML.PNMLPagePlaceArc AndAlso CType(arc, PNML.PNMLPagePlaceArc).Pin.ConnectingArcsInclRefs.IsEmpty Then Return New Pen(arcNotConnectedColor)
             Return New Pen(Color.Black)
         End Get
     End Property
