@@ -410,7 +410,7 @@ Public NotInheritable Class PNMLGame
             Next
             For Each page As PNMLPage In net.page
                 ' Recurses into each page's net, so a consumption anywhere in nested pages counts.
-                If Me.CanConsume(CType(page.net, PNMLNet)) Then Return True
+                If Me.CanConsume(page.net) Then Return True
             Next
             Return False
         End Get
