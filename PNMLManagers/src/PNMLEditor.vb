@@ -59,9 +59,7 @@ Public MustInherit Class PNMLNetManager
             name = normalized(name)
             If name = "" Then Return False
             If Not _commands.Contains(name) Then Return False
-            ' Every registered modifier must also implement IPNMLProperty, and the selection must
-            ' implement IPNMLSelectionRO, or these casts throw.
-            Return DirectCast(DirectCast(_commands(name), IPNMLModifier), IPNMLProperty).Applies(DirectCast(sel, IPNMLSelectionRO))
+            Return DirectCast(_commands(name), IPNMLModifier).Applies(sel)
         End Get
     End Property
     Public Overridable Sub Apply(ByVal name As String, ByVal sel As IPNMLSelection)
@@ -80,7 +78,7 @@ Public MustInherit Class PNMLNetManager
             name = normalized(name)
             If name = "" Then Return False
             If Not _properties.Contains(name) Then Return False
-            Return DirectCast(_properties(name), IPNMLProperty).Applies(DirectCast(sel, IPNMLSelectionRO))
+            Return DirectCast(_properties(name), IPNMLProperty).Applies(sel)
         End Get
 
     End Property
@@ -112,14 +110,14 @@ Public Class PNMLRecursiveNetManager : Inherits PNMLNetManager
         Get
             ' With no wrapped manager nothing applies.
             If _mgr Is Nothing Then Return False
-            For Each el As PNMLNetElement In DirectCast(DirectCast(sel, IPNMLSelectionRO).Clone(), PNML.Collections.IPNMLNetElementEnumerable)
+            For Each el As PNMLNetElement In DirectCast(sel.Clone(), PNML.Collections.IPNMLNetElementEnumerable)
                 If TypeOf el Is PNMLPage Then
-                    For Each net As PNMLNet In DirectCast(CType(DirectCast(el, PNMLPage).net, PNMLNet).AllNets(), PNML.Collections.IPNMLNetEnumerable)
+                    For Each net As PNMLNet In DirectCast(DirectCast(el, PNMLPage).net.AllNets(), PNML.Collections.IPNMLNetEnumerable)
                         If _mgr(name, net.ContentAsSelection) Then Return True
                     Next
                 End If
             Next
-            Return _mgr(name, DirectCast(sel, IPNMLSelectionRO).Net.ContentAsSelection)
+            Return _mgr(name, sel.Net.ContentAsSelection)
         End Get
     End Property
 #End Region
@@ -132,9 +130,9 @@ Public Class PNMLRecursiveNetManager : Inherits PNMLNetManager
     ''' </summary>
     Public Overrides Sub Apply(ByVal name As String, ByVal sel As IPNMLSelection)
         If _mgr Is Nothing Then Return
-        For Each el As PNMLNetElement In DirectCast(DirectCast(sel, IPNMLSelectionRO).Clone(), PNML.Collections.IPNMLNetElementEnumerable)
+        For Each el As PNMLNetElement In DirectCast(sel.Clone(), PNML.Collections.IPNMLNetElementEnumerable)
             If TypeOf el Is PNMLPage Then
-                For Each net As PNMLNet In DirectCast(CType(DirectCast(el, PNMLPage).net, PNMLNet).AllNets(), PNML.Collections.IPNMLNetEnumerable)
+                For Each net As PNMLNet In DirectCast(DirectCast(el, PNMLPage).net.AllNets(), PNML.Collections.IPNMLNetEnumerable)
                     _mgr.Apply(name, net.ContentAsSelection)
                 Next
             End If
