@@ -509,10 +509,8 @@ Public NotInheritable Class PNMLTransition : Inherits PNMLProcess
         Dim result As New PNMLRefOrPlaces
 
         For Each arc As PNMLTransPlaceArc In Me.ConnectingArcsFor(arcType)
-            Dim TPArc As PNMLTransPlaceArc
             Dim TP As PNMLRefOrPlace
-            TPArc = CType(arc, PNMLTransPlaceArc)
-            TP = TPArc.placeNode
+            TP = arc.placeNode
             ' Arcs without a place node are skipped.
             If TP IsNot Nothing Then result.Add(TP)
         Next

@@ -56,11 +56,10 @@ Public Class PNMLTransitionSequence
     ''' </summary>
     Public ReadOnly Property One() As PNMLTransition Implements IPNMLTransitionsCountable.One
         Get
-            Dim Enumera As IPNMLTransitionEnumerator = GetEnumerator()
+            Dim enumerator As IPNMLTransitionEnumerator = GetEnumerator()
 
-            Do While Enumera.MoveNext
-                Dim current As PNMLTransition = Enumera.Current
-                Return current
+            Do While enumerator.MoveNext
+                Return enumerator.Current
             Loop
             Return Nothing
         End Get
@@ -104,9 +103,9 @@ Public Class PNMLTransitionSequence
     ''' are skipped.
     ''' </summary>
     Public Sub AddRange(ByVal items As IPNMLTransitionEnumerable) Implements IPNMLTransitionsCountable.AddRange
-        Dim enumera As IPNMLTransitionEnumerator = items.GetEnumerator
-        Do While enumera.MoveNext
-            Dim current As PNMLTransition = enumera.Current
+        Dim enumerator As IPNMLTransitionEnumerator = items.GetEnumerator
+        Do While enumerator.MoveNext
+            Dim current As PNMLTransition = enumerator.Current
             Add(current)
         Loop
     End Sub
@@ -115,9 +114,9 @@ Public Class PNMLTransitionSequence
     ''' Removes one occurrence for each transition in items.
     ''' </summary>
     Public Sub RemoveRange(ByVal items As IPNMLTransitionEnumerable) Implements IPNMLTransitionsCountable.RemoveRange
-        Dim enumera As IPNMLTransitionEnumerator = items.GetEnumerator
-        Do While enumera.MoveNext
-            Dim current As PNMLTransition = enumera.Current
+        Dim enumerator As IPNMLTransitionEnumerator = items.GetEnumerator
+        Do While enumerator.MoveNext
+            Dim current As PNMLTransition = enumerator.Current
             Remove(current)
         Loop
     End Sub

@@ -22,8 +22,7 @@ Public MustInherit Class PNMLRefOrPlace
 #Region "Construction"
     Public Shared ReadOnly Property DefaultSize() As System.Drawing.Size
         Get
-            Dim result As New System.Drawing.Size(21, 21)
-            Return result
+            Return New System.Drawing.Size(21, 21)
         End Get
     End Property
 

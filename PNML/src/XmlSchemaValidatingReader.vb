@@ -11,7 +11,7 @@ Namespace PNML
         Private Sub addIssue(ByVal s As Object, ByVal a As Schema.ValidationEventArgs)
             Select Case a.Severity
                 Case Schema.XmlSeverityType.Error
-                    CType(_errorHandler, PNMLUtilities.StringLogger).Log(a.Message)
+                    _errorHandler.Log(a.Message)
                 Case Schema.XmlSeverityType.Warning
                     _errorHandler.NonFatal.Log(a.Message)
             End Select

@@ -56,11 +56,10 @@ Public Class PNMLTransPlaceArcSequence
     ''' </summary>
     Public ReadOnly Property One() As PNMLTransPlaceArc Implements IPNMLTransPlaceArcsCountable.One
         Get
-            Dim Enumera As IPNMLTransPlaceArcEnumerator = GetEnumerator()
+            Dim enumerator As IPNMLTransPlaceArcEnumerator = GetEnumerator()
 
-            Do While Enumera.MoveNext
-                Dim current As PNMLTransPlaceArc = Enumera.Current
-                Return current
+            Do While enumerator.MoveNext
+                Return enumerator.Current
             Loop
             Return Nothing
         End Get
@@ -104,9 +103,9 @@ Public Class PNMLTransPlaceArcSequence
     ''' skipped.
     ''' </summary>
     Public Sub AddRange(ByVal items As IPNMLTransPlaceArcEnumerable) Implements IPNMLTransPlaceArcsCountable.AddRange
-        Dim enumera As IPNMLTransPlaceArcEnumerator = items.GetEnumerator
-        Do While enumera.MoveNext
-            Dim current As PNMLTransPlaceArc = enumera.Current
+        Dim enumerator As IPNMLTransPlaceArcEnumerator = items.GetEnumerator
+        Do While enumerator.MoveNext
+            Dim current As PNMLTransPlaceArc = enumerator.Current
             Add(current)
         Loop
     End Sub
@@ -115,9 +114,9 @@ Public Class PNMLTransPlaceArcSequence
     ''' Removes one occurrence for each arc in items.
     ''' </summary>
     Public Sub RemoveRange(ByVal items As IPNMLTransPlaceArcEnumerable) Implements IPNMLTransPlaceArcsCountable.RemoveRange
-        Dim enumera As IPNMLTransPlaceArcEnumerator = items.GetEnumerator
-        Do While enumera.MoveNext
-            Dim current As PNMLTransPlaceArc = enumera.Current
+        Dim enumerator As IPNMLTransPlaceArcEnumerator = items.GetEnumerator
+        Do While enumerator.MoveNext
+            Dim current As PNMLTransPlaceArc = enumerator.Current
             Remove(current)
         Loop
     End Sub

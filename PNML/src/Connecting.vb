@@ -89,7 +89,7 @@ Public Module Connecting
             Dim refPlace As PNMLReferencePlace
             ' Position of p relative to the page.
             Dim position As New Point(p.cX - page.cX, p.cY - page.cY)
-            refPlace = New PNMLReferencePlace(position, PNMLRefOrPlace.DefaultSize, p, CType(page.net, PNMLNet))
+            refPlace = New PNMLReferencePlace(position, PNMLRefOrPlace.DefaultSize, p, page.net)
             done = False
             ' Shifts the reference place by (10, 10) and rescans every node of the page's net
             ' until no node's bounds overlap it.

@@ -140,15 +140,15 @@ Public Class PNMLTransitionMarking
         Implements IPNMLTransitionEnumerator
 
         Private _tm As PNMLTransitionMarking
-        Private _tEmumerator As IEnumerator
+        Private _tEnumerator As IEnumerator
 
         Sub New(ByVal tm As PNMLTransitionMarking)
             _tm = tm
-            _tEmumerator = _tm._trans2jobs.GetEnumerator
+            _tEnumerator = _tm._trans2jobs.GetEnumerator
         End Sub
         Public ReadOnly Property Current() As PNMLTransition Implements IPNMLTransitionEnumerator.Current
             Get
-                Return CType(CType(_tEmumerator.Current, DictionaryEntry).Key, PNMLTransition)
+                Return CType(CType(_tEnumerator.Current, DictionaryEntry).Key, PNMLTransition)
             End Get
         End Property
         ''' <summary>
@@ -156,8 +156,8 @@ Public Class PNMLTransitionMarking
         ''' cast holds.
         ''' </summary>
         Function MoveNext() As Boolean Implements IPNMLTransitionEnumerator.MoveNext
-            While (_tEmumerator.MoveNext())
-                If Not CType(CType(_tEmumerator.Current, DictionaryEntry).Value, PNMLJobBag).IsEmpty() Then
+            While (_tEnumerator.MoveNext())
+                If Not CType(CType(_tEnumerator.Current, DictionaryEntry).Value, PNMLJobBag).IsEmpty() Then
                     Return True
                 End If
             End While
@@ -165,7 +165,7 @@ Public Class PNMLTransitionMarking
         End Function
 
         Sub Reset() Implements IPNMLTransitionEnumerator.Reset
-            _tEmumerator.Reset()
+            _tEnumerator.Reset()
         End Sub
     End Class
 End Class

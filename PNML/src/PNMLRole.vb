@@ -214,7 +214,7 @@ Public Class PNMLRole
         'The copy of the role within the document of net
         'has yet to be found. Look for an existing one or else create
         'a new role there with an identical name.
-        Dim t As PNMLRole = DirectCast(net.Document.ExistingRoleNamed([Name]), PNMLRole)
+        Dim t As PNMLRole = net.Document.ExistingRoleNamed([Name])
         ' An existing role with the same name is reused as it is. Only a newly created role
         ' receives copies of this role's actor names.
         If t Is Nothing Then
